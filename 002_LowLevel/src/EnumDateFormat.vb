@@ -1,0 +1,6 @@
+Imports Microsoft.VisualBasic
+
+Public Enum EnumDateFormat
+    locale
+    UTC
+End Enum

@@ -1,0 +1,14 @@
+Imports System
+
+Public Enum enumLanguage
+    italian
+    english
+    french
+    spanish
+    german
+    greek
+End Enum
+Public Enum enumLanguageMode
+    INIfile
+    XMLfile
+End Enum

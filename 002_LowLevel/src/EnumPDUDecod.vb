@@ -1,0 +1,6 @@
+Imports Microsoft.VisualBasic
+
+Public Enum EnumPDUDecod
+    OK
+    IncompleteMessage
+End Enum

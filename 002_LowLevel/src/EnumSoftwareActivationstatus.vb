@@ -1,0 +1,6 @@
+Public Enum enumSoftwareActivationStatus
+    OK
+    ActivationKeyNotValid
+    CdKeyNotValid
+    PeriodExpired
+End Enum

@@ -1,0 +1,4 @@
+Public Enum Enum_Help_LangFileID
+    RTS_Language
+    Help_Language
+End Enum

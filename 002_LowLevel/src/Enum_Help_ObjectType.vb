@@ -1,0 +1,5 @@
+Public Enum Enum_Help_ObjectType
+    Text
+    Grid
+    Header
+End Enum

@@ -1,0 +1,3 @@
+Public Class Read_Dev_Manager_NaNo
+    Inherits Read_Dev_Manager_Renleren
+End Class

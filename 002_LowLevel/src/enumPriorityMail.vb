@@ -1,0 +1,7 @@
+Imports Microsoft.VisualBasic
+
+Public Enum enumPriorityMail
+    Normal
+    High
+    Low
+End Enum

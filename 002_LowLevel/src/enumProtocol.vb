@@ -1,0 +1,4 @@
+Public Enum enumProtocol
+    standard
+    other
+End Enum
