@@ -121,7 +121,7 @@ Salta:
         'Format the string to be transmitted
         TxMessage = CharUsedForComm & ">AAL" & strAAl01 & strAAl02 & strAAl03 & strAAl04
         'Transmit the string
-        WriteSerial(, CallingFormName)
+        WriteSerial(CallingFormName)
         'Read the serial Port
         If ReadSerial(, CallingFormName) = False Then
             ' A failed read returns Nothing rather than "AALWKO".
@@ -160,7 +160,7 @@ Salta:
             'Transmit the string
             RxON = True
             ' RxON is raised before sending, so the wait loop below starts in the waiting state.
-            WriteSerial(, CallingFormName)
+            WriteSerial(CallingFormName)
             'Read the serial Port
             Dim t As Threading.Thread = New Threading.Thread(AddressOf ricevi)
             t.Start("*!" & vbCr & vbLf)
@@ -192,7 +192,7 @@ Salta:
             'Format the string to be transmitted
             TxMessage = CharUsedForComm & ">AAL" & strAAl01 & strAAl02 & strAAl03 & strAAl04
             'Transmit the string
-            WriteSerial(, CallingFormName)
+            WriteSerial(CallingFormName)
             'Read the serial Port
             If ReadSerial(, CallingFormName) = False Then
                 Exit Function
@@ -283,7 +283,7 @@ Salta:
         'Format the string to be transmitted
         TxMessage = CharUsedForComm & "<VRA"
         'Transmit the string
-        WriteSerial(, CallingFormName)
+        WriteSerial(CallingFormName)
         'Read the serial Port
         If ReadSerial(, CallingFormName) = False Then
             Exit Function
@@ -338,7 +338,7 @@ Salta:
             TxMessage = "C*SNG" & DeviceDestination & CharUsedForComm & "<VRA*!"
             'Transmit the string
             RxON = True
-            WriteSerial(, CallingFormName)
+            WriteSerial(CallingFormName)
             'Read the serial Port
             Dim t As Threading.Thread = New Threading.Thread(AddressOf ricevi)
             t.Start("*!" & vbCr & vbLf)
@@ -373,7 +373,7 @@ Salta:
             'Format the string to be transmitted
             TxMessage = CharUsedForComm & "<VRA"
             'Transmit the string
-            WriteSerial(, CallingFormName)
+            WriteSerial(CallingFormName)
             'Read the serial Port
             If ReadSerial(, CallingFormName) = False Then
                 Exit Function
@@ -420,7 +420,7 @@ Salta:
         'Format the string to be transmitted
         TxMessage = CharUsedForComm & ">VRA" & strBattery & strAAl02 & strAAl03
         'Transmit the string
-        WriteSerial(, CallingFormName)
+        WriteSerial(CallingFormName)
         'Read the serial Port
         If ReadSerial(, CallingFormName) = False Then
             Exit Function
@@ -511,7 +511,7 @@ Salta:
             TxMessage = "C*SNG" & DeviceDestination & CharUsedForComm & ">VRA" & strBattery & strAAl02 & strAAl03 & "*!"
             'Transmit the string
             RxON = True
-            WriteSerial(, CallingFormName)
+            WriteSerial(CallingFormName)
             'Read the serial Port
             Dim t As Threading.Thread = New Threading.Thread(AddressOf ricevi)
             t.Start("*!" & vbCr & vbLf)
@@ -535,7 +535,7 @@ Salta:
             'Format the string to be transmitted
             TxMessage = CharUsedForComm & ">VRA" & strBattery & strAAl02 & strAAl03
             'Transmit the string
-            WriteSerial(, CallingFormName)
+            WriteSerial(CallingFormName)
             'Read the serial Port
             If ReadSerial(, CallingFormName) = False Then
                 Exit Function
@@ -575,7 +575,7 @@ Salta:
             RxON = True
             TxMessage = "C*SNG" & DeviceDestination & CharUsedForComm & "=BTRRD" & "*!"
             'Transmit the string
-            WriteSerial(, CallingFormName)
+            WriteSerial(CallingFormName)
 
             'Read the serial Port
             Dim t As Threading.Thread = New Threading.Thread(AddressOf ricevi)
@@ -612,7 +612,7 @@ Salta:
             'Format the string to be transmitted
             TxMessage = CharUsedForComm & "=BTRRD"
             'Transmit the string
-            WriteSerial(, CallingFormName)
+            WriteSerial(CallingFormName)
             'Read the serial Port
             If ReadSerial(, CallingFormName) = False Then
                 Exit Function
@@ -650,7 +650,7 @@ Salta:
         'Format the string to be transmitted
         TxMessage = CharUsedForComm & "<LBA"
         'Transmit the string
-        WriteSerial(, CallingFormName)
+        WriteSerial(CallingFormName)
         'Read the serial Port
         If ReadSerial(, CallingFormName, 2) = False Then
             Exit Function
@@ -692,7 +692,7 @@ Salta:
         'Format the string to be transmitted
         TxMessage = CharUsedForComm & ">LBA" & strData
         'Transmit the string
-        WriteSerial(, CallingFormName)
+        WriteSerial(CallingFormName)
         'Read the serial Port
         If ReadSerial(, CallingFormName) = False Then
             Exit Function
@@ -719,7 +719,7 @@ Salta:
         'Format the string to be transmitted
         TxMessage = CharUsedForComm & "=EPERM"
         'Transmit the string
-        WriteSerial(, CallingFormName)
+        WriteSerial(CallingFormName)
         'Read the serial Port
         If ReadSerial(, CallingFormName) = False Then
             Exit Function
@@ -748,7 +748,7 @@ Salta:
         'Format the string to be transmitted
         TxMessage = CharUsedForComm & "=EPERT"
         'Transmit the string
-        WriteSerial(, CallingFormName)
+        WriteSerial(CallingFormName)
         'Read the serial Port
         If ReadSerial(, CallingFormName) = False Then
             Exit Function
@@ -775,7 +775,7 @@ Salta:
         'Format the string to be transmitted
         TxMessage = CharUsedForComm & "<EXT"
         'Transmit the string
-        WriteSerial(, CallingFormName)
+        WriteSerial(CallingFormName)
         'Read the serial Port
         If ReadSerial(, CallingFormName) = False Then
             Exit Function
@@ -826,7 +826,7 @@ Salta:
             'Transmit the string
 
             RxON = True
-            WriteSerial(, CallingFormName)
+            WriteSerial(CallingFormName)
             'Read the serial Port
             Dim t As Threading.Thread = New Threading.Thread(AddressOf ricevi)
             t.Start("*!" & vbCr & vbLf)
@@ -871,7 +871,7 @@ Salta:
             'Format the string to be transmitted
             TxMessage = CharUsedForComm & "<EXT"
             'Transmit the string
-            WriteSerial(, CallingFormName)
+            WriteSerial(CallingFormName)
             'Read the serial Port
             If ReadSerial(, CallingFormName) = False Then
                 Exit Function
@@ -924,7 +924,7 @@ Salta:
         ' Passed to ReadSerial as the terminator it waits for.
         strExpectedAnswereOnT = "*!" & vbCr & vbLf
         'Send the set command to the instrument
-        WriteSerial(, CallingFormName)
+        WriteSerial(CallingFormName)
         'Read the answer and check that it is correct
         If ReadSerial(, CallingFormName, TAGSIZE, strExpectedAnswereOnT) = False Then
 
@@ -976,7 +976,7 @@ Salta:
             strExpectedAnswereOnT = "*!" & vbCr & vbLf
             'Send the set command to the instrument
             RxON = True
-            WriteSerial(, CallingFormName)
+            WriteSerial(CallingFormName)
             'Read the answer and check that it is correct
             Dim t As Threading.Thread = New Threading.Thread(AddressOf ricevi)
             t.Start("*!" & vbCr & vbLf)
@@ -1022,7 +1022,7 @@ Salta:
 
             strExpectedAnswereOnT = "*!" & vbCr & vbLf
             'Send the set command to the instrument
-            WriteSerial(, CallingFormName)
+            WriteSerial(CallingFormName)
             'Read the answer and check that it is correct
             If ReadSerial(, CallingFormName, TAGSIZE, strExpectedAnswereOnT) = False Then
 

@@ -254,7 +254,7 @@ Partial Public Class NaNoProtocol
 
                                     ' cerchiamo dalla nostra risorsa la str localizzata
                                     Dim strLocalized As String = ""
-                                    LM.language = enumLanguage.Italiano
+                                    LM.language = enumLanguage.italian
                                     LM.PathResourceFile = Application.StartupPath
 
                                     LM.LanguageMode = enumLanguageMode.StringhePerDispositivo
@@ -263,7 +263,7 @@ Partial Public Class NaNoProtocol
                                     ' text, the internal table is tried with the same id.
                                     strLocalized = LM.GetString(10000 + CInt("&H" & Mid(matrStr(intRow), 1, 2)))
                                     If strLocalized = "" Then
-                                        LM.language = enumLanguage.Italiano
+                                        LM.language = enumLanguage.italian
                                         LM.PathResourceFile = Application.StartupPath
 
                                         LM.LanguageMode = enumLanguageMode.StringheInterneSLeSL96
@@ -365,13 +365,13 @@ Partial Public Class NaNoProtocol
 
                                     ' cerchiamo dalla nostra risorsa la str localizzata
                                     Dim strLocalized As String = ""
-                                    LM.language = enumLanguage.Italiano
+                                    LM.language = enumLanguage.italian
                                     LM.PathResourceFile = Application.StartupPath
 
                                     LM.LanguageMode = enumLanguageMode.StringhePerDispositivo
                                     strLocalized = LM.GetString(10000 + CInt("&H" & Mid(matrStr(intRow), 1, 2)))
                                     If strLocalized = "" Then
-                                        LM.language = enumLanguage.Italiano
+                                        LM.language = enumLanguage.italian
                                         LM.PathResourceFile = Application.StartupPath
 
                                         LM.LanguageMode = enumLanguageMode.StringheInterneSLeSL96
@@ -476,7 +476,7 @@ Partial Public Class NaNoProtocol
 
                             ' cerchiamo dalla nostra risorsa la str localizzata
                             Dim strLocalized As String = ""
-                            LM.language = enumLanguage.Italiano
+                            LM.language = enumLanguage.italian
                             LM.PathResourceFile = Application.StartupPath
 
                             LM.LanguageMode = enumLanguageMode.StringhePerDispositivo
@@ -484,7 +484,7 @@ Partial Public Class NaNoProtocol
                             ' "1F" looks up 11031.
                             strLocalized = LM.GetString(11000 + CInt("&H" & Mid(matrStr(intRow), 1, 2)))
                             If strLocalized = "" Then
-                                LM.language = enumLanguage.Italiano
+                                LM.language = enumLanguage.italian
                                 LM.PathResourceFile = Application.StartupPath
 
                                 LM.LanguageMode = enumLanguageMode.StringheInterneSLeSL96

@@ -351,7 +351,7 @@ Retry:
                 GoTo Continua
             End If
 
-            intDay = Day(Now)
+            intDay = DateAndTime.Day(Now)
             intMonth = Month(Now)
             ' Only the last two digits of the year are sent.
             intYear = CInt(Right(CStr(Year(Now)), 2))

@@ -11,4 +11,7 @@ End Enum
 Public Enum enumLanguageMode
     INIfile
     XMLfile
+    File
+    StringhePerDispositivo
+    StringheInterneSLeSL96
 End Enum

@@ -9,44 +9,10 @@ Namespace Global.clsNaNo
 Namespace NaNoProtocol
 Partial Public Class NaNoProtocol
 #Region "Variables and constants"
-    ''' <summary>
-    ''' Serial number of incoming device
-    ''' </summary>
-    Private privDeviceSN As String
-    Private privDeviceFw As String
-    Private privDeviceType As String
-
-    ''' <summary>
-    ''' If "true" error popup message is shown
-    ''' </summary>
-    Private boolShowError As Boolean
-
-    ''' <summary>
-    ''' Value of new firmware version
-    ''' </summary>
-    Private CnstIntFwNewVersion As Integer
-
-    ''' <summary>
-    ''' Array containing the last positions Latitude and Longitude in GPD format
-    ''' </summary>
-    Dim matrPosGPS() As String
-
-    ''' <summary>
-    ''' Array containing local times (sign) and its relative fuso values
-    ''' </summary>
-    Dim matrFuso() As String
-
-    ''' <summary>
-    ''' Indicates the type of connection: ComX or TCPIP
-    ''' </summary>
-    Dim CommType As String
-
-    Const TAGSIZE As Integer = 10
 
 
 #End Region 'Variables and constants
 
-    Dim Busy As Boolean
 
 
 #Region "NaNo commands based on strings tokenized"
