@@ -16,7 +16,7 @@ Public Class LanguageManager
 			' numeric afterwards returns "" without reading any file.
 			strId = Replace(strId, "@", "")
 			If Not IsNumeric(strId) Then Return ""
-			If eLanguageMode = enumLanguageMode.INIfile Then
+			If eLanguageMode <> enumLanguageMode.XMLfile Then
 				' INI keys keep the id wrapped in "@", e.g. id "12" is read as key "@12@" in
 				' section TRANSLATIONS.
 				Return IniRead("TRANSLATIONS", "@" & strId & "@")

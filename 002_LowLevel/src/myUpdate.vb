@@ -252,7 +252,7 @@ Public Class Update_Manager
             If ar.Length > 0 Then
                 ' Only the first server row with a matching name is compared. Nothing is added
                 ' when the server version is equal or older.
-                If ar(0).FileVersion.Trim > f_Client.FileVersion.Trim Then
+                If New Version(ar(0).FileVersion.Trim) > New Version(f_Client.FileVersion.Trim) Then
                     Dim r As File_Row = dtResult.NewRow
                     CopyRow(ar(0), r)
 
