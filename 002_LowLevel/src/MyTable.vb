@@ -76,7 +76,7 @@ Public MustInherit Class MyTable(Of MyDataRow As System.Data.DataRow)
 	Protected Overridable Sub InitDataTable(ByVal tableName As String)
 		' An empty name keeps the current TableName.
 		If tableName.Length > 0 Then
-			TableName = tableName
+			Me.TableName = tableName
 		End If
 		Me.BeginInit()
 		DefineSchema()
