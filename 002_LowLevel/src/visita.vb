@@ -67,8 +67,8 @@ Public Class PDU_Management
 
             ss = pduMessage.Substring(6, 6)
             sms.ID_MultipleMessage = ss.Substring(0, 2)
-            sms.PartsNumber = CInt(ss.Substring(2, 2))
-            sms.PartOfMessage = CInt(ss.Substring(4, 2))
+            sms.PartsNumber = CInt("&H" & ss.Substring(2, 2))
+            sms.PartOfMessage = CInt("&H" & ss.Substring(4, 2))
 
             sms.Message = sms.Message.Substring(7)
 
@@ -124,8 +124,8 @@ Public Class PDU_Management
 
         ' Phone Number section
         If pduMessage.Length < 2 Then Return Nothing
-        ' Here the first octet counts digits, not octets, and 2 is added for the type octet.
-        Len_PhoneNumber = CInt("&H" & pduMessage.Substring(0, 2)) + 2
+        ' The first octet counts digits, rounded up here to whole octets, plus 2 for the type octet.
+        Len_PhoneNumber = ((CInt("&H" & pduMessage.Substring(0, 2)) + 1) \ 2) * 2 + 2
         If pduMessage.Length < 2 + Len_PhoneNumber + 4 Then Return Nothing
         Len_SCA = pduMessage.Substring(2, Len_PhoneNumber)
         TempPhoneNumber = ""
@@ -249,9 +249,9 @@ Public Class PDU_Management
         ts = ts & RotateOctets(Octets.Substring(8, 2)) & ":"
         ts = ts & RotateOctets(Octets.Substring(10, 2)) & " "
 
-        ' The zone counts quarter hours. For example, "80" swaps to "08", and 8 \ 4 gives "+2
-        ' GMT".
-        ts = ts & "+" & CInt("&H" & RotateOctets(Octets.Substring(12, 2))) \ 4 & " GMT"
+        ' The zone counts quarter hours in swapped decimal digits. For example, "21" swaps to "12",
+        ' and 12 \ 4 gives "+3 GMT".
+        ts = ts & "+" & Val(RotateOctets(Octets.Substring(12, 2))) \ 4 & " GMT"
 
         Return ts
 
