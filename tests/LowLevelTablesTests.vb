@@ -1,6 +1,9 @@
 Imports LowLevel
 
 ' LowLevel's XML-backed tables: language texts, LoaderConfig, help pages and update file lists.
+' Alone: CheckProcess reads every process's name, which throws for one that exits meanwhile, as the
+' stand-ins other classes start and stop do.
+<Collection("Alone")>
 Public Class LowLevelTablesTests
     Inherits LowLevelTempFolder
 
@@ -152,4 +155,8 @@ Public Class LowLevelLoaderConfigTests
             IO.File.Delete(file)
         End Try
     End Sub
+End Class
+
+<CollectionDefinition("Alone", DisableParallelization:=True)>
+Public Class AloneCollection
 End Class
