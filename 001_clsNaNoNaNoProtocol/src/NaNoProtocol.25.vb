@@ -497,13 +497,13 @@ Partial Public Class NaNoProtocol
                 TxAckMessage = cmdPHN_AT_Z(Position, phoneNumber, CommType)
                 If UCase(Mid(TxAckMessage, 1, TAGSIZE)) = CharUsedForComm & "=PHN-AT&Z" Then
                     System.Windows.Forms.Application.DoEvents()
+                    boolResult = True
                 Else
                     boolResult = False
                     Busy = False
                     Exit Function
                 End If
             End If
-            boolResult = True
             Busy = False
         Catch excpErr As Exception
             Busy = False

@@ -42,6 +42,7 @@ Partial Public Class NaNoProtocol
             ' AVAILABLE" rather than "ERROR".
             If CommType = "TCPIP" Then
                 privGetSIMPhoneBook = "NOT AVAILABLE"
+                Busy = False
                 Exit Function
             End If
             tmpAns = cmdPHN_Cmd("AT+CPBS=" & Chr(34) & "SM" & Chr(34), CommType, TAGSIZE, 1, "", "")

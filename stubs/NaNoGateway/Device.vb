@@ -45,6 +45,11 @@ Partial Public Class Device
             Case "<SET" : Return Type & ":"
             Case "<ORG" : Return "ORG:" & ClockText() & "#"
             Case ">ORG" : Return SetClock(Mid(command, 5))
+            Case "=phn", "=PHN" : Return PhoneBookCommand(command)
+            Case "<MSI", ">MSI" : Return SIMNumberCommand(command)
+            Case "<TTV", ">TTV", "<HMT", ">HMT", "<AST", ">AST", "<AAL", ">AAL", "<KFB", ">KFB",
+                 "<EXT", ">EXT", "<VRS", ">VRS", "<VRA", ">VRA" : Return AlertSettingCommand(command)
+            Case "=MID" : Return DisplayMessageCommand(command)
         End Select
         Return Nothing
     End Function
