@@ -143,7 +143,7 @@ Partial Public Class NaNoProtocol
                                     ' filled with the (MaxNumReturnedBkUp - intEventi) records
                                     ' that end at cnstBackUp_NewLast. The total is then still
                                     ' MaxNumReturnedBkUp records.
-                                    iCurEventLocation = CLng("&H" & cnstBackUp_NewLast) - (MaxNumReturnedBkUp - intEventi) * cnstLenghtBackUpNew
+                                    iCurEventLocation = CLng("&H" & cnstBackUp_NewLast) + 1 - (MaxNumReturnedBkUp - intEventi) * cnstLenghtBackUpNew
 
                                     strRisp = cmdGD("H", Right("000000" & Hex(iCurEventLocation), 6), Right("000000" & (MaxNumReturnedBkUp - intEventi) * cnstLenghtBackUpNew, 6), CommType, DeviceDestination, DeviceSource)
 
@@ -284,6 +284,7 @@ Partial Public Class NaNoProtocol
 
                             Next
 
+                            Busy = False
                             Return strRes
 
                         Else
@@ -395,6 +396,7 @@ Partial Public Class NaNoProtocol
 
                         End If
 
+                        Busy = False
                         Return strRes
                     End If
 

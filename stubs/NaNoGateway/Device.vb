@@ -50,6 +50,18 @@ Partial Public Class Device
             Case "<TTV", ">TTV", "<HMT", ">HMT", "<AST", ">AST", "<AAL", ">AAL", "<KFB", ">KFB",
                  "<EXT", ">EXT", "<VRS", ">VRS", "<VRA", ">VRA" : Return AlertSettingCommand(command)
             Case "=MID" : Return DisplayMessageCommand(command)
+            Case "<GDH" : Return ReadMemory(command)
+            Case ">GDH" : Return WriteMemory(command)
+            Case "<BKP" : Return BackupEvents()
+            Case "<DRZ" : Return Positions(command)
+            Case "<CGP" : Return "CGP:" & Gprs
+            Case ">CGP" : Return Keep(Gprs, Mid(command, 5), "CGP")
+            Case "<KFS" : Return "KFSS:" & PhoneId
+            Case ">KFS" : Return Keep(PhoneId, Mid(command, 6), "KFSS")
+            Case "<NTG" : Return "NTG:" & ReservedTag
+            Case ">NTG" : Return Keep(ReservedTag, Mid(command, 5), "NTG")
+            Case "<IGP" : Return GetIgp(command)
+            Case ">IGP" : Return SetIgp(command)
         End Select
         Return Nothing
     End Function
