@@ -1,7 +1,9 @@
 Imports LowLevel
 
 ' Socket_Management delivers packets to the ReadingsServer stand-in (stubs/ReadingsServer), started
-' here on a free loopback port.
+' here on a free loopback port. Alone: start allows 2 s to connect, which a thread pool busy with the
+' other classes' waits can overrun.
+<Collection("Alone")>
 Public Class SocketTests
     Private Shared Function StartServer(protocol As String, ByRef port As Integer) As Process
         Dim exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "ReadingsServer.exe")
