@@ -365,19 +365,19 @@ Partial Public Class NaNoProtocol
         Try
             If Busy = True Then Exit Function
             Busy = True
-            If CommType = "TCPIP" Then
-                ris = cmdZTP(CommType, DeviceDestination, DeviceSource)
+            ' Only "U" selects "00". Any other value, including "", selects "04", the same
+            ' code the read side reports as "L".
+            If strUtcOrLocalTime = "U" Then
+                ztp = "00"
             Else
-                ' Only "U" selects "00". Any other value, including "", selects "04", the same
-                ' code the read side reports as "L".
-                If strUtcOrLocalTime = "U" Then
-                    ztp = "00"
-                Else
-                    ztp = "04"
-                End If
-                ris = cmdZTPW(ztp, CommType, "", "")
-                If Mid(ris, 1, 6) = "ZTPWOK" Then privSetUtcOrLocalTime = True
+                ztp = "04"
             End If
+            If CommType = "TCPIP" Then
+                ris = cmdZTPW(ztp, CommType, DeviceDestination, DeviceSource)
+            Else
+                ris = cmdZTPW(ztp, CommType, "", "")
+            End If
+            If Mid(ris, 1, 6) = "ZTPWOK" Then privSetUtcOrLocalTime = True
 
             Busy = False
         Catch ex As System.Exception
