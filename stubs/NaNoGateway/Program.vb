@@ -3,6 +3,8 @@
 ' and "L" with its device list, ignores the "X0000d" keep-alive and passes each
 ' "C*SNG<serial>*<command>*!" frame to the device with that serial (Device.vb). A frame for a
 ' serial it does not hold, or that no device part understands, gets no reply.
+' An SMS command batch "S<serial>*C<k1><k2><cipher>*!" is deciphered and applied to that device
+' (Device.Settings.vb), with no reply.
 ' Usage: mono NaNoGateway.exe <port> <serial>[@<firmware>] ...   e.g. 0 NG00001 NN00002@02.05.510
 ' Port 0 takes a free port; the first line printed names the port in use.
 Imports System.IO
@@ -63,6 +65,11 @@ Module Program
             Dim star = frame.IndexOf("*"c, 5)
             Dim dev = Devices.Find(Function(d) d.Serial = frame.Substring(5, star - 5))
             If dev IsNot Nothing Then Return dev.Frame(frame.Substring(star + 1, frame.Length - star - 3))
+        ElseIf frame Like "S*[*]C??*[*]!" Then
+            ' SMS batch "S<serial>*C<k1><k2><cipher>*!": applied to that device, no reply.
+            Dim star = frame.IndexOf("*"c)
+            Dim dev = Devices.Find(Function(d) d.Serial = frame.Substring(1, star - 1))
+            If dev IsNot Nothing Then dev.Sms(frame.Substring(star + 1, frame.Length - star - 3))
         End If
         Return Nothing
     End Function
