@@ -7,6 +7,9 @@ Imports clsNaNo.NaNoProtocol
 ''' IClassFixture(Of GatewayFixture), so classes that xunit runs in parallel never share devices.
 ''' Default devices: NG00001 (firmware 01.02.400) and NN00002 (02.05.510); a class needing others
 ''' derives a fixture whose parameterless constructor calls MyBase.New("NG00001@05.50.560", ...).
+''' Gateway test classes also join the collection "NaNo gateway", so they run one after another:
+''' the driver's waits spin on DoEvents, and two such classes at once starved the other tests'
+''' sockets (SocketTests' connect timed out).
 ''' </summary>
 Public Class GatewayFixture
     Implements IDisposable

@@ -5,6 +5,7 @@ Imports System.Threading
 Imports clsNaNo.NaNoProtocol
 
 ''' <summary>TCP session, keep-alive, identity and clock jobs against the gateway stand-in.</summary>
+<Collection("NaNo gateway")>
 Public Class NaNoSessionTests
     Implements IClassFixture(Of GatewayFixture)
 
