@@ -7,6 +7,7 @@ Imports clsNaNo.NaNoProtocol
 ''' 01.02.400). The device's memory (cipher setup, backup events, GPS log; see
 ''' stubs/NaNoGateway/Device.Gprs.vb) is filled with GD writes sent through SendCommand.
 ''' </summary>
+<Collection("NaNo gateway")>
 Public Class NaNoGprsTests
     Implements IClassFixture(Of GatewayFixture)
 

@@ -4,6 +4,7 @@ Imports clsNaNo.NaNoProtocol
 ''' Phone books, SIM number, alert settings and texts, acoustic profile, display message and raw
 ''' commands over TCP/IP against the gateway stand-in: each set is read back through its get.
 ''' </summary>
+<Collection("NaNo gateway")>
 Public Class NaNoPhoneBookTests
     Implements IClassFixture(Of GatewayFixture)
 
