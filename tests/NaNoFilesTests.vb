@@ -3,12 +3,13 @@ Imports clsNaNo.NaNoProtocol
 
 ''' <summary>Dump files, the COM-streaming log and configuration files against the gateway stand-in.</summary>
 Public Class NaNoFilesTests
-    Implements IClassFixture(Of GatewayFixture), IDisposable
+    Implements IClassFixture(Of FilesGatewayFixture), IDisposable
 
+    Const P2P = "internet,apnuser,apnpwd,10.0.0.1,5000,10.0.0.2,5001"
     ReadOnly Gw As GatewayFixture
     ReadOnly Dir As String = Path.Combine(Path.GetTempPath(), "nanofiles_" & Guid.NewGuid().ToString("N"))
 
-    Public Sub New(gw As GatewayFixture)
+    Public Sub New(gw As FilesGatewayFixture)
         Me.Gw = gw
         Directory.CreateDirectory(Dir)
     End Sub
@@ -17,9 +18,10 @@ Public Class NaNoFilesTests
         Directory.Delete(Dir, True)
     End Sub
 
-    ''' <summary>Hex pairs of the text enciphered with offset 17 and period 13, as the dump and legacy .cwt files hold it.</summary>
-    Shared Function HexCripto(text As String) As String
-        Return String.Concat(New LowLevel.Encryption().Cripto(text, 17, 13).Select(Function(c) Hex(Asc(c)).PadLeft(2, "0"c)))
+    ''' <summary>Hex pairs of the text, enciphered with offset 17 and period 13 as the dump and legacy .cwt files hold it unless told not to.</summary>
+    Shared Function HexCripto(text As String, Optional encipher As Boolean = True) As String
+        If encipher Then text = New LowLevel.Encryption().Cripto(text, 17, 13)
+        Return String.Concat(text.Select(Function(c) Hex(Asc(c)).PadLeft(2, "0"c)))
     End Function
 
     ''' <summary>
@@ -72,5 +74,75 @@ Public Class NaNoFilesTests
         nano.ClearSerialCOMStreaming()
         Assert.Empty(nano.SerialCOMStreaming)
         nano.NetworkDisconnect()
+    End Sub
+
+    ''' <summary>
+    ''' A legacy text .cwt for a device of the type given and firmware 500 or above: 5 memory blocks
+    ''' (00002B holds the time-zone index 15 that the clock is set with), the GPRS fields (names 50,
+    ''' user and password 20, ports 4+2 chars, each enciphered on its own), 3 messages and the battery
+    ''' SMS text (040034).
+    ''' </summary>
+    Shared Function LegacyCwt(type As String) As String()
+        Dim gprs = {("internet", 50), ("apnuser", 20), ("apnpwd", 20), ("10.0.0.1", 50), ("5000", 6), ("10.0.0.2", 50), ("5001", 6)}
+        Return {"~* CHECKSUM: " & HexCripto(type) & " *", "~* FW: 510 *",
+                "00000E,0102;", "000020,0304;", "00002B,0F;", "000156,0506;", "000200,0708;",
+                "040000," & String.Concat(gprs.Select(Function(f) HexCripto(f.Item1.PadRight(f.Item2, """"c)))) & ";",
+                "040001," & HexCripto("Gate", False) & ";", "040002," & HexCripto("Lunch", False) & ";",
+                "040003," & HexCripto("Exit", False) & ";", "040034," & HexCripto("battery low", False) & ";"}
+    End Function
+
+    Shared Sub AssertTheDeviceHoldsTheFile(nano As NaNoProtocol)
+        Assert.Equal(P2P, nano.GetGPRS_P2PModeParameters())
+        Assert.Equal("battery low", nano.GetSMSAlertsText())
+        Assert.Equal({"Gate", "Lunch", "Exit"}, nano.GetMessages().Split(","c).Where(Function(m) m <> ""))
+        nano.NetworkDisconnect()
+    End Sub
+
+    ''' <summary>
+    ''' The XML file's memory blocks go through the serial path (CallingFormName ""), whose port is
+    ''' closed here: each write waits 4 s and its failure goes unnoticed. The rest goes over TCP/IP.
+    ''' </summary>
+    <Fact>
+    Public Sub LoadConfigFileOfAnXmlCwtSendsItsSettingsToTheDevice()
+        Dim nano = Gw.Connect()
+        Assert.Equal("NG00001", nano.DeviceSN)
+        Assert.Equal("01.02", nano.GetFw())
+        Assert.Equal("NG-GPS", nano.GetNaNoType())
+        Dim cwt = Path.Combine(Dir, "config.cwt")
+        Call New CwtReaderWriter().Write(cwt, "NG00009", "01.07.400", "NG-GPS", New String("0"c, 252), New String("0"c, 562), P2P, "battery low", "Gate,Lunch,Exit")
+        Assert.True(nano.LoadConfigFile(cwt))
+        AssertTheDeviceHoldsTheFile(nano)
+    End Sub
+
+    <Fact>
+    Public Sub LoadConfigFileOfALegacyTextCwtSendsItsPartsToTheDevice()
+        Dim nano = Gw.Connect("NG00003")
+        Assert.Equal("NG-GPS", nano.GetNaNoType())
+        Dim cwt = Path.Combine(Dir, "legacy.cwt")
+        File.WriteAllLines(cwt, LegacyCwt("NG-GPS"))
+        Assert.True(nano.LoadConfigFile(cwt))
+        AssertTheDeviceHoldsTheFile(nano)
+    End Sub
+
+    <Fact>
+    Public Sub LoadConfigFileRefusesAFileForAnotherDeviceModel()
+        Dim nano = Gw.Connect("NG00003")
+        Assert.Equal("NG00003", nano.DeviceSN)
+        Assert.Equal("NG-GPS", nano.GetNaNoType())
+        Dim cwt = Path.Combine(Dir, "nn.cwt")
+        Call New CwtReaderWriter().Write(cwt, "NN00009", "01.02.510", "NN", "", "", "", "", "")
+        Assert.Equal("Different device model !!", Assert.Throws(Of Exception)(Function() nano.LoadConfigFile(cwt)).Message)
+        File.WriteAllLines(cwt, LegacyCwt("NN"))
+        Assert.False(nano.LoadConfigFile(cwt))
+        nano.NetworkDisconnect()
+    End Sub
+End Class
+
+''' <summary>NG00001 (firmware 400) and NG00003 (firmware 510: the legacy .cwt format differs below and above 500).</summary>
+Public Class FilesGatewayFixture
+    Inherits GatewayFixture
+
+    Public Sub New()
+        MyBase.New("NG00001", "NG00003@01.02.510")
     End Sub
 End Class

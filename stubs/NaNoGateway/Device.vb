@@ -45,6 +45,7 @@ Partial Public Class Device
             Case "<SET" : Return Type & ":"
             Case "<ORG" : Return "ORG:" & ClockText() & "#"
             Case ">ORG" : Return SetClock(Mid(command, 5))
+            Case "<GDD" : Return ReadMemoryDecimal(command)
         End Select
         Return Nothing
     End Function
