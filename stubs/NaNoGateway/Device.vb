@@ -83,6 +83,7 @@ Partial Public Class Device
             Case "=NLT" : Return "NLT:" & Readings.ToString("00000") & "#"
             Case "=LTR" : Readings = 0 : Return "LTR: Reading deleted"
             Case "=RCR" : Readings = CInt(Mid(command, 5, 6)) : Return "RC:="
+            Case "<GDD" : Return ReadMemoryDecimal(command)
         End Select
         Return Nothing
     End Function
