@@ -5,7 +5,8 @@
 '   004FFE  GPS position count, 2 bytes; the positions from 005000, oldest first, 12 bytes each:
 '           first coordinate + 90 and second + 180 in millionths of a degree (4 + 4), Unix time (4)
 ' The GPRS schedule, failure phone id and reserved tag are kept as the driver writes them, the IGP
-' groups ("D" P2P, "C" FTP) by group letter; the FTP fields travel enciphered and are kept plain.
+' groups (A APN, G and B servers, F FTP) by group letter, kept plain: "D" sends fields plain, "C"
+' enciphered.
 Imports LowLevel
 
 Partial Public Class Device
@@ -13,7 +14,7 @@ Partial Public Class Device
     Public Gprs As String = "0#3FFF00:00FFFF07"        ' CGP: no GPRS
     Public PhoneId As String = "EEEE"                  ' KFSS: none
     Public ReservedTag As String = "FFFFFFFFFF"        ' NTG: none
-    ReadOnly Igp As New Dictionary(Of String, String)  ' "DA", "DG", "DB", "CA", "CF" -> fields
+    ReadOnly Igp As New Dictionary(Of String, String)  ' "A", "G", "B", "F" -> fields
 
     ''' <summary>The protocol's cipher: LowLevel's Encryption has the driver's tables and steps.</summary>
     Public Shared Function Cipher(text As String, offset As Integer, period As Integer, Optional decipher As Boolean = False) As String
@@ -69,14 +70,14 @@ Partial Public Class Device
     ' An IGP group: name 50, user 20, password 20, port (the rest); unset, all filler.
     Function IgpFields(group As String) As String()
         Dim text As String = Nothing
-        If Not Igp.TryGetValue(group, text) Then text = New String(If(group.StartsWith("C"), ChrW(255), """"c), 96)
+        If Not Igp.TryGetValue(group, text) Then text = New String(If(group = "F", ChrW(255), """"c), 96)
         Return {text.Substring(0, 50), text.Substring(50, 20), text.Substring(70, 20), text.Substring(90)}
     End Function
 
     ' ">IGP<D|C><group><fields>"; each FTP field is enciphered from its own start.
     Function SetIgp(command As String) As String
-        Igp(Mid(command, 5, 2)) = Mid(command, 7)
-        If Mid(command, 5, 1) = "C" Then Igp(Mid(command, 5, 2)) = String.Concat(IgpFields(Mid(command, 5, 2)).Select(Function(f) DeviceCipher(f, True)))
+        Igp(Mid(command, 6, 1)) = Mid(command, 7)
+        If Mid(command, 5, 1) = "C" Then Igp(Mid(command, 6, 1)) = String.Concat(IgpFields(Mid(command, 6, 1)).Select(Function(f) DeviceCipher(f, True)))
         Return "IGP:>"
     End Function
 
@@ -84,10 +85,10 @@ Partial Public Class Device
     ' "<IGPC": APN, user, password, then the port, server, user and password of F, enciphered.
     Function GetIgp(command As String) As String
         If Mid(command, 5) = "D" Then
-            Dim a = IgpFields("DA"), g = IgpFields("DG"), b = IgpFields("DB")
+            Dim a = IgpFields("A"), g = IgpFields("G"), b = IgpFields("B")
             Return "IGP:" & a(0) & a(1) & a(2) & g(0) & g(3) & b(0) & b(3)
         End If
-        Dim apn = IgpFields("CA"), ftp = IgpFields("CF")
+        Dim apn = IgpFields("A"), ftp = IgpFields("F")
         Return "IGP:" & String.Concat({apn(0), apn(1), apn(2), ftp(3), ftp(0), ftp(1), ftp(2)}.Select(Function(f) DeviceCipher(f))) & "<"
     End Function
 End Class
