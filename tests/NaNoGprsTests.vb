@@ -26,9 +26,11 @@ Public Class NaNoGprsTests
         Dim nano = Gw.Connect()
         Assert.True(nano.SetGPRSSettings("P2P", True, "250", True, "DAILY", "60", "08.30"))
         Assert.Equal("P2P,60,08:30,250,DAILY,", nano.GetGPRSSettings())
-        ' Queued for SMS: True, and nothing reaches the device.
+        ' Queued for SMS: True, and nothing reaches the device until the batch is sent.
         Assert.True(nano.SetGPRSSettings("P2P", False, "", True, "DAILY", "15", "10:00", True))
         Assert.Equal("P2P,60,08:30,250,DAILY,", nano.GetGPRSSettings())
+        Assert.True(nano.SendSMSCommands())
+        Assert.Equal("P2P,15,10:00,0,DAILY,", nano.GetGPRSSettings())
         Assert.True(nano.SetGPRSSettings("MONITORING", False, "", False, "", "", ""))
         Assert.Equal("NO GPRS", nano.GetGPRSSettings())
         nano.NetworkDisconnect()
