@@ -63,23 +63,23 @@ Partial Public Class Device
             Case "<IGP" : Return GetIgp(command)
             Case ">IGP" : Return SetIgp(command)
             Case "<LGM" : Return "LGM:" & ReadingMode & "#"
-            Case ">LGM" : ReadingMode = Mid(command, 5, 2) : Return "LGM:>"
+            Case ">LGM" : Return Keep(ReadingMode, Mid(command, 5, 2), "LGM")
             Case "=BTR" : Return BatteryText()
             Case "<SCS" : Return "SCS:" & String.Join(vbTab, Messages) & "#"
             Case ">SCS" : Return SetMessages(Mid(command, 5))
             Case "<IDM" : Return "IDM:" & LanguageNames(Language) & "#"
             Case ">IDM" : Language = CInt(Mid(command, 5)) : Return "IDM:>"
             Case "<CSL" : Return DstText()
-            Case ">CSL" : Dst = Mid(command, 5) : Return "CSL:>"
+            Case ">CSL" : Return Keep(Dst, Mid(command, 5), "CSL")
             Case "=CSL" : Dst = Nothing : Return "CSL:="
             Case "<UGF" : Return "UGF:" & DateFormat & "#"
-            Case ">UGF" : DateFormat = Mid(command, 5) : Return "UGF:>"
+            Case ">UGF" : Return Keep(DateFormat, Mid(command, 5), "UGF")
             Case "<ZTP" : Return "ZTP:" & TimeKind & "#"
-            Case ">ZTP" : TimeKind = Mid(command, 5, 2) : Return "ZTP:>"
+            Case ">ZTP" : Return Keep(TimeKind, Mid(command, 5, 2), "ZTP")
             Case "=REB" : Return "REBOOT:System="
             Case "=APL" : Return "APL:OK"
             Case "<YGG" : Return "YGG:" & Radio
-            Case ">YGG" : Radio = Mid(command, 5, 3) : Return "YGG:>"
+            Case ">YGG" : Return Keep(Radio, Mid(command, 5, 3), "YGG")
             Case "=NLT" : Return "NLT:" & Readings.ToString("00000") & "#"
             Case "=LTR" : Readings = 0 : Return "LTR: Reading deleted"
             Case "=RCR" : Readings = CInt(Mid(command, 5, 6)) : Return "RC:="
