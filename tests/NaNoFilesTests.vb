@@ -100,18 +100,26 @@ Public Class NaNoFilesTests
     End Sub
 
     ''' <summary>
-    ''' The XML file's memory blocks go through the serial path (CallingFormName ""), whose port is
-    ''' closed here: each write waits 4 s and its failure goes unnoticed. The rest goes over TCP/IP.
+    ''' The XML file's memory blocks (NG: 00000E-00008B and 000156-00026E) go through the gateway too:
+    ''' a file made of the device brings its memory back.
     ''' </summary>
     <Fact>
-    Public Sub LoadConfigFileOfAnXmlCwtSendsItsSettingsToTheDevice()
+    Public Sub XmlCwtLoadedToAndMadeFromTheDevice()
         Dim nano = Gw.Connect()
         Assert.Equal("NG00001", nano.DeviceSN)
         Assert.Equal("01.02", nano.GetFw())
         Assert.Equal("NG-GPS", nano.GetNaNoType())
         Dim cwt = Path.Combine(Dir, "config.cwt")
-        Call New CwtReaderWriter().Write(cwt, "NG00009", "01.07.400", "NG-GPS", New String("0"c, 252), New String("0"c, 562), P2P, "battery low", "Gate,Lunch,Exit")
+        Dim block1 = String.Concat(Enumerable.Range(0, 126).Select(Function(k) k.ToString("X2")))
+        Call New CwtReaderWriter().Write(cwt, "NG00009", "01.07.400", "NG-GPS", block1, New String("0"c, 562), P2P, "battery low", "Gate,Lunch,Exit")
         Assert.True(nano.LoadConfigFile(cwt))
+        Assert.Equal("DH:" & block1.Substring(0, 8) & "<*!", nano.SendCommand("*<GDH00000E,000004"))
+
+        Dim made = Path.Combine(Dir, "made.cwt")
+        Assert.True(nano.MakeConfigFile(made))
+        NaNoGprsTests.Poke(nano, "00000E", "FFFFFFFF")
+        Assert.True(nano.LoadConfigFile(made))
+        Assert.Equal("DH:" & block1.Substring(0, 8) & "<*!", nano.SendCommand("*<GDH00000E,000004"))
         AssertTheDeviceHoldsTheFile(nano)
     End Sub
 

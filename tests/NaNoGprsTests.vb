@@ -31,6 +31,10 @@ Public Class NaNoGprsTests
         Assert.Equal("P2P,60,08:30,250,DAILY,", nano.GetGPRSSettings())
         Assert.True(nano.SendSMSCommands())
         Assert.Equal("P2P,15,10:00,0,DAILY,", nano.GetGPRSSettings())
+        Assert.True(nano.SetGPRSSettings("P2P", False, "", True, "WEEKLY", "SU", "10:00"))
+        Assert.Equal("P2P,0,10:00,0,WEEKLY,SU", nano.GetGPRSSettings())
+        Assert.True(nano.SetGPRSSettings("P2P", False, "", True, "MONTHLY", "1st day of month", "10:00"))
+        Assert.Equal("P2P,0,10:00,0,MONTHLY,1st day of month", nano.GetGPRSSettings())
         Assert.True(nano.SetGPRSSettings("MONITORING", False, "", False, "", "", ""))
         Assert.Equal("NO GPRS", nano.GetGPRSSettings())
         nano.NetworkDisconnect()
@@ -69,11 +73,12 @@ Public Class NaNoGprsTests
 
     ''' <summary>
     ''' The fields travel enciphered with the setup at 00000A; the device keeps them plain, so a new
-    ''' setup changes the cipher but not the values.
+    ''' setup changes the cipher but not the values. GetFw first: the firmware it caches is read.
     ''' </summary>
     <Fact>
     Public Sub FtpParametersSetThenGetThroughTheCipher()
         Dim nano = Gw.Connect()
+        Assert.Equal("01.02", nano.GetFw())
         Poke(nano, "00000A", "00110D")
         Dim first = SetFtp(nano, "internet", "apnuser", "apnpwd", "ftp.example.com", "21", "ftpuser", "ftppwd")
         Assert.Equal(first, nano.GetGPRS_FTPModeParameters())

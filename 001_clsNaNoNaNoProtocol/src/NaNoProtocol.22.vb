@@ -745,8 +745,8 @@ END_ROUTINE:
     End Function
 
     ''' <summary>
-    ''' Only the TCPIP path stores the firmware in privDeviceFw; the other path returns it without
-    ''' storing. Returns "" when Busy or on error and "ERROR" on an unexpected reply.
+    ''' Only the TCPIP path stores the firmware in privDeviceFw, in its full form; the other path
+    ''' returns it without storing. Returns "" when Busy or on error and "ERROR" on an unexpected reply.
     ''' </summary>
     Private Function privGetFw(Optional ByVal DeviceDestination As String = "", Optional ByVal DeviceSource As String = "") As String
         Dim response As String
@@ -762,7 +762,9 @@ END_ROUTINE:
 
                 If Strings.Mid(response, 1, 3) = "VER" Then
                     privGetFw = Strings.Mid(response, 5)
-                    privDeviceFw = privGetFw
+                    ' The cache keeps the full form, as the serial connect does: the text before " ->".
+                    response = Strings.Mid(cmdVER(CommType, True, DeviceDestination, DeviceSource), 5) & " ->"
+                    privDeviceFw = Strings.Left(response, InStr(response, " ->") - 1)
                 Else
                     privGetFw = "ERROR"
                 End If

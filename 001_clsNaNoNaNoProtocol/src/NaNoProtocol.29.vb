@@ -125,10 +125,10 @@ Partial Public Class NaNoProtocol
                                 ReturnGPRS_Description = ReturnGPRS_Description & "," & "DAILY" & ","
                             ElseIf RxMessage.Substring(IndexOf_CGP, 1) = "0" Then
                                 If RxMessage.Substring(IndexOf_CGP + 1, 1) <> "7" Then
-                                    ' Digit n selects arrWeekDays(n - 1), e.g. "2" gives "MO". A
+                                    ' Digit n selects arrWeekDays(n), e.g. "1" gives "MO". A
                                     ' digit of "7" means no weekly day and leaves the period
                                     ' fields empty.
-                                    ReturnGPRS_Description = ReturnGPRS_Description & "," & "WEEKLY" & "," & arrWeekDays(CInt(RxMessage.Substring(IndexOf_CGP + 1, 1)) - 1)
+                                    ReturnGPRS_Description = ReturnGPRS_Description & "," & "WEEKLY" & "," & arrWeekDays(CInt(RxMessage.Substring(IndexOf_CGP + 1, 1)))
                                 Else
                                     ReturnGPRS_Description = ReturnGPRS_Description & "," & "," & ","
                                 End If
@@ -223,7 +223,7 @@ Partial Public Class NaNoProtocol
                         'If no bit reserved, check if the device is set for sincrionizing on weekly action
                         If CInt(Mid(TransactionID, 16, 1)) = 0 And CInt(Mid(TransactionID, 17, 1)) >= 0 And CInt(Mid(TransactionID, 17, 1)) < 7 Then
 
-                            ' Unlike the relay reply, this digit indexes arrWeekDays directly, so
+                            ' As in the relay reply, this digit indexes arrWeekDays directly, so
                             ' 0 gives "SU".
                             Day = CStr(CInt(Mid(TransactionID, 17, 1)))
                             boolSchedulingByTime_Weekly = True

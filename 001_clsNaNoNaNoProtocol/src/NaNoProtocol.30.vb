@@ -100,7 +100,7 @@ Partial Public Class NaNoProtocol
                             If matrDayWeek(i).ToString = strTimeValue Then
                                 ' The weekday becomes "0" plus its index from Sunday, for example
                                 ' "WE" gives "03". The monthly choices below give "8" plus their
-                                ' index, for example "Last day of month" gives "82". An unmatched
+                                ' index from 1, for example "Last day of month" gives "83". An unmatched
                                 ' value keeps "07".
                                 strGPRSperiod = "0" & i
                                 Exit For
@@ -111,7 +111,7 @@ Partial Public Class NaNoProtocol
                             strReplyGPRSLetter = strReplyGPRSLetter & "3FFF"
                             For i = 0 To matrMonth.Count - 1
                                 If matrMonth(i).ToString = strTimeValue Then
-                                    strGPRSperiod = "8" & i
+                                    strGPRSperiod = "8" & (i + 1)
                                     Exit For
                                 End If
                             Next
@@ -284,7 +284,7 @@ INPUTEND:
                             strWDMonthString = "3FFF"
                             For i = 0 To matrMonth.Count - 1
                                 If matrMonth(i).ToString = strTimeValue Then
-                                    strGPRSperiod = "8" & i
+                                    strGPRSperiod = "8" & (i + 1)
                                     Exit For
                                 End If
                             Next

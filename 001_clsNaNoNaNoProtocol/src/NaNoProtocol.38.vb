@@ -531,7 +531,7 @@ Partial Public Class NaNoProtocol
     End Function
 
     Private Function privReadWTConfig(ByVal strConfigDestinationFileNameWithPath As String, Optional ByVal DeviceDestination As String = "", Optional ByVal DeviceSource As String = "") As Boolean
-        fromEpromToFile(strConfigDestinationFileNameWithPath)
+        fromEpromToFile(strConfigDestinationFileNameWithPath, DeviceDestination, DeviceSource)
 
         privReadWTConfig = True
     End Function

@@ -16,7 +16,7 @@ Partial Public Class NaNoProtocol
     Private Function privWriteWTConfig(ByVal strConfigSourceFileNameWithPath As String, Optional ByVal DeviceDestination As String = "", Optional ByVal DeviceSource As String = "") As Boolean
         Dim klk As New CwtReaderWriter
         If klk.IsXMLCwtFile(strConfigSourceFileNameWithPath) Then
-            fromFileToEprom(strConfigSourceFileNameWithPath)
+            fromFileToEprom(strConfigSourceFileNameWithPath, DeviceDestination, DeviceSource)
             privWriteWTConfig = True
             Exit Function
         End If

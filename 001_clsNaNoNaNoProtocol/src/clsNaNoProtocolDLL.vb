@@ -534,10 +534,10 @@ ErrorMessage:
     ''' Saves the memory blocks, GPRS settings, alert texts and messages to the XML file written by
     ''' CwtReaderWriter.
     ''' </summary>
-    Public Sub fromEpromToFile(ByVal fileName As String)
+    Public Sub fromEpromToFile(ByVal fileName As String, Optional ByVal DeviceDestination As String = "", Optional ByVal DeviceSource As String = "")
         SetEepromSize()
         'run commands
-        Dim str1 As String = cmdGD("H", Hex(Eprom_StartPos_1).PadLeft(6, "0"), (Eprom_EndPos_1 - Eprom_StartPos_1 + 1).ToString.PadLeft(6, "0"), "", "", "")
+        Dim str1 As String = cmdGD("H", Hex(Eprom_StartPos_1).PadLeft(6, "0"), (Eprom_EndPos_1 - Eprom_StartPos_1 + 1).ToString.PadLeft(6, "0"), CommType, DeviceDestination, DeviceSource)
         ' Only an empty reply is rejected here. A reply shorter than 8 characters makes
         ' CleanResponse throw.
         If str1 = "" Then
@@ -551,7 +551,7 @@ ErrorMessage:
         ' Only NG devices have the second block and the GPRS and SMS settings. The serial number
         ' must have at least 2 characters.
         If privDeviceSN.Substring(0, 2) = "NG" Then
-            str2 = cmdGD("H", Hex(Eprom_StartPos_2).PadLeft(6, "0"), (Eprom_EndPos_2 - Eprom_StartPos_2 + 1).ToString.PadLeft(6, "0"), "", "", "")
+            str2 = cmdGD("H", Hex(Eprom_StartPos_2).PadLeft(6, "0"), (Eprom_EndPos_2 - Eprom_StartPos_2 + 1).ToString.PadLeft(6, "0"), CommType, DeviceDestination, DeviceSource)
             If str2 = "" Then
                 Throw New Exception("error reading eeprom")
             End If
@@ -578,7 +578,7 @@ ErrorMessage:
         ' another device.
         cwtrw.Write(fileName, privDeviceSN, privDeviceFw, privDeviceType, str1, str2, str2_add, strSMS, str3)
     End Sub
-    Public Sub fromFileToEprom(ByVal fileName As String)
+    Public Sub fromFileToEprom(ByVal fileName As String, Optional ByVal DeviceDestination As String = "", Optional ByVal DeviceSource As String = "")
         SetEepromSize()
         'read file
         Dim str1 As String = ""
@@ -597,7 +597,7 @@ ErrorMessage:
         End If
 
         'write 
-        If cmdGDW("H", Hex(Eprom_StartPos_1).PadLeft(6, "0"), (Eprom_EndPos_1 - Eprom_StartPos_1 + 1).ToString.PadLeft(6, "0"), str1, "", "", "") = "" Then
+        If cmdGDW("H", Hex(Eprom_StartPos_1).PadLeft(6, "0"), (Eprom_EndPos_1 - Eprom_StartPos_1 + 1).ToString.PadLeft(6, "0"), str1, CommType, DeviceDestination, DeviceSource) = "" Then
             Throw New Exception("error writing eeprom first block")
         End If
 
@@ -608,7 +608,7 @@ ErrorMessage:
             End If
 
             'write eeprom
-            If cmdGDW("H", Hex(Eprom_StartPos_2).PadLeft(6, "0"), (Eprom_EndPos_2 - Eprom_StartPos_2 + 1).ToString.PadLeft(6, "0"), str2, "", "", "") = "" Then
+            If cmdGDW("H", Hex(Eprom_StartPos_2).PadLeft(6, "0"), (Eprom_EndPos_2 - Eprom_StartPos_2 + 1).ToString.PadLeft(6, "0"), str2, CommType, DeviceDestination, DeviceSource) = "" Then
                 Throw New Exception("error writing eeprom second block")
             End If
 
