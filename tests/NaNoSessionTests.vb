@@ -42,7 +42,7 @@ Public Class NaNoSessionTests
         Assert.Equal("NN00002", nano.DeviceSN)
         Assert.Equal("NN00002", nano.GetSerialNo())
         Assert.Equal("02.05", nano.GetFw())
-        Assert.Equal("02.05", nano.DeviceFw)
+        Assert.Equal("02.05.510", nano.DeviceFw)
         nano.TCPIPDestSerialNo = "NG00001"
         Assert.Equal("NG-GPS", nano.GetNaNoType())
         Assert.Equal("NG-GPS", nano.DeviceType)
