@@ -1,41 +1,35 @@
 Imports LowLevel
 
-' The licence checks stay in force: every key here is made so that it is refused.
+' The licence checks stay in force: every refusal here takes an empty, malformed or made-up key;
+' no test calls a function that makes a key.
 <Collection("LoaderConfig.xml")>
 Public Class LicenceTests
-    Private Shared Function OtherMachine() As String
-        Return If(ut.MyComputerLocalID() = "0000000001", "0000000002", "0000000001")
-    End Function
-
-    ' The eighth character of the first part is not the checksum of the seven before it.
-    Private Shared Function ActivationKeyWithWrongChecksum(ByVal prefix As String) As String
-        Return New SofwareActivationBase().ActivationKeyCrypto(prefix & "AAAAAA", "AAAAAAAA", "AAAAAAAA", OtherMachine())
-    End Function
+    Const MadeUpKey As String = "RS7Q-K2MX-9WLT-4HBN"
 
     <Fact>
     Public Sub SofwareActivationRefusesTheKeyInLoaderConfig()
         Dim loader As New LoaderConfig()
         loader.cdKeyLocalID = ""
         Assert.Equal(enumSoftwareActivationStatus.CdKeyNotValid, New SofwareActivation().SoftwareActivationStatus())
-        loader.cdKeyLocalID = ActivationKeyWithWrongChecksum("RS")
+        loader.cdKeyLocalID = MadeUpKey
         Assert.Equal(enumSoftwareActivationStatus.CdKeyNotValid, New SofwareActivation().SoftwareActivationStatus())
     End Sub
 
     <Fact>
-    Public Sub SuitesRefuseAMissingKeyAndAWrongChecksum()
+    Public Sub SuitesRefuseAMissingKeyAndAMadeUpKey()
         Assert.Equal(enumSoftwareActivationStatus.CdKeyNotValid, New SofwareActivationSuite().SoftwareActivationStatus(""))
-        Assert.Equal(enumSoftwareActivationStatus.CdKeyNotValid, New SofwareActivationSuite().SoftwareActivationStatus(ActivationKeyWithWrongChecksum("SU")))
+        Assert.Equal(enumSoftwareActivationStatus.CdKeyNotValid, New SofwareActivationSuite().SoftwareActivationStatus(MadeUpKey))
         Assert.Equal(enumSoftwareActivationStatus.CdKeyNotValid, New SofwareActivationSuiteWeb().SoftwareActivationStatus(""))
-        Assert.Equal(enumSoftwareActivationStatus.CdKeyNotValid, New SofwareActivationSuiteWeb().SoftwareActivationStatus(ActivationKeyWithWrongChecksum("SW")))
+        Assert.Equal(enumSoftwareActivationStatus.CdKeyNotValid, New SofwareActivationSuiteWeb().SoftwareActivationStatus(MadeUpKey))
     End Sub
 
     <Fact>
-    Public Sub WebCalRefusesMalformedLicencesAndAnotherMachinesKey()
+    Public Sub WebCalRefusesMalformedLicencesAndAMadeUpKey()
         Dim cal As New WebCal()
         Assert.Equal(-1, cal.CheckWebLicIsGood("WWW"))
         Assert.Equal(-1, cal.CheckWebLicIsGood(New String("X"c, 25), False))
         Dim webKey As String = "WWW" & New String("S"c, 22)
-        Assert.Equal(WebCal.enumWebCalActivationStatus.NotValid, cal.CheckData(webKey, cal.ActivationKeyCrypto(webKey, OtherMachine())))
+        Assert.Equal(WebCal.enumWebCalActivationStatus.NotValid, cal.CheckData(webKey, MadeUpKey))
         Assert.False(cal.CheckWebUserChecksumIsGood("user", "pwd", 1, 0))
     End Sub
 

@@ -262,7 +262,7 @@ Partial Public Class NaNoProtocol
                 Return retValue
             End If
             Busy = True
-            strResponse = cmdYGG(CommType, If(CommType = "TCPIP", TCPIPDestSerialNo, ""), If(CommType = "TCPIP", TCPIPMySerialNo, ""))
+            strResponse = cmdYGG(CommType, TCPIPDestSerialNo, TCPIPMySerialNo)
             If Mid(strResponse, 1, 3) = "YGG" Then
                 ' Data starts at the fifth character, skipping "YGG" plus the character after it.
                 ' For a reply "YGG:001" the data is "001" and its third character "1" gives GSMON.
@@ -309,11 +309,11 @@ Partial Public Class NaNoProtocol
             Else
                 strParam += "0"
             End If
-            strResponse = cmdYGGW(strParam, CommType, If(CommType = "TCPIP", TCPIPDestSerialNo, ""), If(CommType = "TCPIP", TCPIPMySerialNo, ""))
+            strResponse = cmdYGGW(strParam, CommType, TCPIPDestSerialNo, TCPIPMySerialNo)
             ' The reboot is sent only after the write is confirmed; a rejected write leaves the
             ' device running as it was.
             If Mid(strResponse, 1, 6) = "YGGWOK" Then
-                strResponse = cmdREBOOT(CommType, If(CommType = "TCPIP", TCPIPDestSerialNo, ""), If(CommType = "TCPIP", TCPIPMySerialNo, ""))
+                strResponse = cmdREBOOT(CommType, TCPIPDestSerialNo, TCPIPMySerialNo)
                 If Mid(strResponse, 1, 8) = "REBOOTOK" Then
                     retValue = True
                 Else

@@ -251,8 +251,12 @@ Public Class Update_Manager
 
             If ar.Length > 0 Then
                 ' Only the first server row with a matching name is compared. Nothing is added
-                ' when the server version is equal or older.
-                If New Version(ar(0).FileVersion.Trim) > New Version(f_Client.FileVersion.Trim) Then
+                ' when the server version is equal or older. Two version texts compare as versions,
+                ' anything else (an empty version, "1, 3, 0, 0") as text.
+                Dim serverVersion As Version = Nothing, clientVersion As Version = Nothing
+                Dim newer As Boolean = ar(0).FileVersion.Trim > f_Client.FileVersion.Trim
+                If Version.TryParse(ar(0).FileVersion.Trim, serverVersion) AndAlso Version.TryParse(f_Client.FileVersion.Trim, clientVersion) Then newer = serverVersion > clientVersion
+                If newer Then
                     Dim r As File_Row = dtResult.NewRow
                     CopyRow(ar(0), r)
 
