@@ -282,9 +282,6 @@ L0:
         If FromScheduling = True Then
             intTimeOut = 6
         Else
-' This label sits inside the Else branch, so On Error GoTo L0 resumes here, sets a three-second
-' timeout and re-enters the send loop below.
-L0:
             intTimeOut = 3
         End If
 
@@ -318,7 +315,7 @@ L0:
             ' Any bytes before the echoed command are dropped here, so the parse below starts at a
             ' fixed offset.
             If InStr(1, RxMessageOUT, CharUsedForComm & "<TTV") > 0 Then
-                RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<TTV") + 12)
+                RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<TTV"))
                 Exit Do
             End If
 
@@ -330,7 +327,7 @@ L0:
 
         Str = RxMessageOUT
 
-        If Mid(Str, 1, 6) = CharUsedForComm & "<TTV" Then
+        If Mid(Str, 1, 5) = CharUsedForComm & "<TTV" Then
             ' The value is taken from character 13 up to just before the next CR LF, so its width
             ' is not fixed, unlike the two-character read in cmdTTV.
             ChrPosition = 12
@@ -346,6 +343,9 @@ L0:
         End If
 
         RxMessageOUT = ""
+
+' Any runtime error jumps to L0, and the result set so far is returned.
+L0:
 
     End Function
 
