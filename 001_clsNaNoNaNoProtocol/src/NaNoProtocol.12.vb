@@ -136,7 +136,7 @@ ErrorType:
 					' the command is sent again. After six misses RxMessageOUT is "" and the
 					' function returns "".
 					If InStr(1, RxMessageOUT, CharUsedForComm & "<GD") > 0 Then
-						RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<GD") + 24)
+						RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<GD"))
 						Exit For
 					Else
 					End If
@@ -472,7 +472,7 @@ ErrorType:
 			Else
 				If FromScheduling Then
 					If InStr(1, RxMessageOUT, CharUsedForComm & "<CSL") > 0 Then
-						RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<CSL") + 7)
+						RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<CSL"))
 						Exit For
 					Else
 					End If
