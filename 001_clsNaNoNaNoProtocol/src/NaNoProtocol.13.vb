@@ -187,9 +187,9 @@ err_Renamenu:
             Else
                 If FromScheduling Then
                     If InStr(1, RxMessageOUT, CharUsedForComm & "<WAY", CompareMethod.Binary) > 0 Then
-                        ' Skips 7 characters from the start of the echoed "<WAY" prefix, so the
-                        ' text kept no longer begins with that prefix.
-                        RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<WAY", CompareMethod.Binary) + 7)
+                        ' Keeps the text from the start of the echoed "<WAY" prefix, so the
+                        ' text kept begins with that prefix.
+                        RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<WAY", CompareMethod.Binary))
                         Exit Do
                     Else
                         Ind = Ind + 1
@@ -528,7 +528,7 @@ err_CmdName:
 
 
         Answer2 = ""
-        StrTEMP2 = ""
+        StrTEMP2 = New String(Chr(&HFF), 120)
         IsOK = False
         SndKey = ""
 
@@ -578,6 +578,7 @@ err_CmdName:
                 End If
             Else
                 If FromScheduling Then
+                    Answer2 = RxMessageOUT
                     IsOK = False
                     If Num = "999" Then
                         If Mid(Answer2, 1, 5) = CharUsedForComm & "=WAY" And InStr(Answer2, "*!" & vbCrLf, CompareMethod.Binary) > 0 Then
@@ -593,8 +594,8 @@ err_CmdName:
                         End If
                     End If
                     If IsOK Then
-                        ' Keeps the text starting 5 characters past the first "WAY" in the reply.
-                        RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, "WAY", CompareMethod.Binary) + 5)
+                        ' Keeps the text starting at the prefix before the first "WAY" in the reply.
+                        RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, "WAY", CompareMethod.Binary) - 1 - Len(CharUsedForComm))
                         Exit Do
                     Else
                         ind = ind + 1
