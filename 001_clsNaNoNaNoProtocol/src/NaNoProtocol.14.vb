@@ -362,7 +362,7 @@ ecp:
                                 Exit For
                             End If
                         Next I
-                        PHNParameter = Mid(RX_Buffer, i1, i3 - i2)
+                        PHNParameter = Mid(RX_Buffer, i1, i3 - i1)
                         PHNCommand = CharUsedForComm & "=PHN-" & strCommand & "," & PHNParameter
                     Else
                         PHNParameter = Mid(RX_Buffer, i1, i2 - i1)
@@ -461,7 +461,7 @@ ecp:
                                     Exit For
                                 End If
                             Next I
-                            PHNParameter = Mid(RX_Buffer, i1, i3 - i2)
+                            PHNParameter = Mid(RX_Buffer, i1, i3 - i1)
                             PHNCommand = CharUsedForComm & "=PHN-" & strCommand & "," & PHNParameter
                         Else
                             PHNParameter = Mid(RX_Buffer, i1, i2 - i1)
@@ -548,7 +548,7 @@ ecp:
                                     Exit For
                                 End If
                             Next I
-                            PHNParameter = Mid(RX_Buffer, i1, i3 - i2)
+                            PHNParameter = Mid(RX_Buffer, i1, i3 - i1)
                             PHNCommand = CharUsedForComm & "=PHN-" & strCommand & "," & PHNParameter
                         Else
                             PHNParameter = Mid(RX_Buffer, i1, i2 - i1)
