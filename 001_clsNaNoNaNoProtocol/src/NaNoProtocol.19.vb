@@ -68,7 +68,7 @@ Partial Public Class NaNoProtocol : Implements clsNaNo.NaNoProtocol._NaNoProtoco
                 ' count toward the same limit of six passes.
                 If InStr(1, RxMessageOUT, CharUsedForComm & "<AAL", CompareMethod.Binary) > 0 Then
                     'Find the first OK
-                    RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<AAL", CompareMethod.Binary) + TAGSIZE)
+                    RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<AAL", CompareMethod.Binary))
                     Exit Do
                 Else
                     longLoopCount = longLoopCount + 1
@@ -482,7 +482,11 @@ Salta:
                         ' and the function returns "".
                         Exit Function
                     End If
+                Else
+                    Exit Function
                 End If
+            Else
+                Exit Function
             End If
             strDataOUT = ""
             For longLoopCount = 1 To 160
