@@ -314,7 +314,8 @@ ErrorHandler:
             Answer = ""
             TxMessage = ""
             Answer = ""
-            TxMessage = "C*SNG" & DeviceDestination & CharUsedForComm & "<CGP"
+            TxMessage = "C*SNG" & DeviceDestination & CharUsedForComm & "<CGP" & "*!"
+            RxON = True
             WriteSerial(CallingFormName)
 
             Dim t As New System.Threading.Thread(AddressOf ricevi)
@@ -404,9 +405,10 @@ ErrorHandler:
             StrBuffer = ""
             ' Same field layout as the serial branch below, wrapped in the C*SNG addressing and
             ' the "*!" end marker.
-            TxMessage = "C*SNG" & DeviceDestination & CharUsedForComm & "*>CGP" & Right("0" & strP2POnOFF, 1) & "#" & Right("0000" & strP2PPeriod, 4) & Right("00" & strP2PSyncHH, 2) & ":" & Right("00" & strP2PSyncNN, 2) & Right("0000" & strP2PReadings, 4) & Right("00" & strP2PMonDay, 2) & "*!"
+            TxMessage = "C*SNG" & DeviceDestination & CharUsedForComm & ">CGP" & Right("0" & strP2POnOFF, 1) & "#" & Right("0000" & strP2PPeriod, 4) & Right("00" & strP2PSyncHH, 2) & ":" & Right("00" & strP2PSyncNN, 2) & Right("0000" & strP2PReadings, 4) & Right("00" & strP2PMonDay, 2) & "*!"
             strExpected = "*!" & vbCrLf
 
+            RxON = True
             WriteSerial(CallingFormName)
             Dim t As New System.Threading.Thread(AddressOf ricevi)
             t.Start("*!" & vbCrLf)
