@@ -193,6 +193,7 @@ Partial Public Class NaNoProtocol
 
 
 Backup_Exit:
+        On Error GoTo ErrorHandler
 
         Busy = False
         DumpIsON = False
@@ -306,6 +307,12 @@ ErrorHandler:
         DumpIsON = False
         DumpNN = "ERROR"
         Err.Clear()
+        If objStreamWriter IsNot Nothing Then Resume Close_Writer
+        Exit Function
+
+Close_Writer:
+        On Error Resume Next
+        objStreamWriter.Close()
         Exit Function
 
     End Function
@@ -415,7 +422,7 @@ ErrorHandler:
         Else
             Dim strRX0 As String
             strRX0 = RxMessage
-            If VB.Mid(strRX0, 1, 4) = "L:" Then
+            If VB.Mid(strRX0, 1, 2) = "L:" Then
                 strVBAprompt = InStr(strRX0, ":", CompareMethod.Binary)
                 strVBAPt2 = InStr(strVBAprompt + 1, strRX0, vbNewLine, CompareMethod.Binary)
                 If strVBAPt2 > 0 Then
