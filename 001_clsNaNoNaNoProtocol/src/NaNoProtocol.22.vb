@@ -316,6 +316,7 @@ END_ROUTINE:
                 CommType = ""
 
             Catch myException As Exception
+                Busy = False
                 Do
                     Application.DoEvents()
                 Loop Until SerialDisconnect
@@ -491,6 +492,7 @@ END_ROUTINE:
             Application.DoEvents()
 
         Catch myException As Exception
+            Busy = False
             Do
                 Application.DoEvents()
             Loop Until privNetworkDisconnectOLD()
@@ -544,7 +546,7 @@ END_ROUTINE:
 
             TimerCOMIsOpenWT.Enabled = False 'aggiunto x stop TestIsConn
 
-            If TCPIPClient.Connected Then
+            If TCPIPNetStr IsNot Nothing Then
                 TCPIPNetStr.Close()
                 TCPIPClient.Close()
             End If
@@ -707,7 +709,7 @@ END_ROUTINE:
             If LocalSerialPort.IsOpen Then
                 TxMessage = CharUsedForComm & "=ZZ"
                 WriteSerial2("")
-                If Not ReadSerial(True, "", 0, "In comm") Then Exit Function
+                If Not ReadSerial(True, "", 0, "In comm") Then Busy = False : Exit Function
                 Application.DoEvents()
             End If
 
@@ -715,7 +717,7 @@ END_ROUTINE:
             If OUTSerialPort.IsOpen Then
                 TxMessage = CharUsedForComm & "=ZZ"
                 WriteSerial2("OUT")
-                If Not ReadSerial(True, "OUT", 0, "In comm") Then Exit Function
+                If Not ReadSerial(True, "OUT", 0, "In comm") Then Busy = False : Exit Function
                 Application.DoEvents()
             End If
 
@@ -723,7 +725,7 @@ END_ROUTINE:
             If INSerialPort.IsOpen Then
                 TxMessage = CharUsedForComm & "=ZZ"
                 WriteSerial2("IN")
-                If Not ReadSerial(True, "IN", 0, "In comm") Then Exit Function
+                If Not ReadSerial(True, "IN", 0, "In comm") Then Busy = False : Exit Function
                 Application.DoEvents()
             End If
 
