@@ -164,7 +164,7 @@ Partial Public Class NaNoProtocol
                         ' Drops the last character of each row. Rows hold the tag in characters
                         ' 1-10, the time in 11-18 and the flag byte in 19-20. An empty row gives
                         ' Mid a length of -1, which throws, so the outer Catch ends the download
-                        ' with the rows built so far.
+                        ' and returns "ERROR".
                         matrStr(I) = Mid(matrStr(I), 1, Len(matrStr(I)) - 1)
 
                         strTAG = Mid(matrStr(I), 1, TAGSIZE)
@@ -226,8 +226,9 @@ Partial Public Class NaNoProtocol
             Busy = False
 
         Catch ex As Exception
-            ' Any exception ends the download, and the rows already appended to privGetReadings
-            ' are still returned. A message box appears only when boolShowError is set.
+            ' Any exception ends the download, and "ERROR" is returned in place of the rows
+            ' already appended. A message box appears only when boolShowError is set.
+            privGetReadings = "ERROR"
             Busy = False
             If boolShowError = True Then
                 MsgBox(ex.Message)
@@ -291,8 +292,9 @@ Partial Public Class NaNoProtocol
                     End If
                 Else
                     ' A reply without "*<WAY" replaces everything gathered with "ERROR", and the
-                    ' loop goes on to the next slot.
+                    ' loop stops.
                     retvaltagList = "ERROR"
+                    Exit For
                 End If
             Next
             Busy = False
@@ -349,7 +351,7 @@ Partial Public Class NaNoProtocol
 
             ' Index "999" is the same call privClearTagList makes, so the list is cleared first
             ' and then written from slot "000" upward.
-            WayReply = cmdWAYW("999", CommType, "", "", "", "", "", "")
+            WayReply = cmdWAYW("999", "", "", "", "", CommType, "", "")
             If Mid(WayReply, 1, 6) <> "WAYWOK" Then
                 Busy = False
                 Exit Function
@@ -403,7 +405,7 @@ Partial Public Class NaNoProtocol
                 Return retVal
             End If
 
-            WayReply = cmdWAYW("999", CommType, "", "", "", "", "", "")
+            WayReply = cmdWAYW("999", "", "", "", "", CommType, "", "")
             If Mid(WayReply, 1, 6) <> "WAYWOK" Then
                 Busy = False
                 Exit Function
@@ -703,11 +705,11 @@ Partial Public Class NaNoProtocol
                         End If
                     Next
 
-                    ' After the loop, i equals the number of fields. With 5 fields, i is 5 and 24
-                    ' commas are added, giving 28 commas in total. With 29 or more fields nothing
+                    ' After the loop, i equals the number of fields. With 5 fields, i is 5 and 25
+                    ' commas are added, giving 29 commas in total. With 30 or more fields nothing
                     ' is added.
-                    If i < 29 Then
-                        For j = i + 1 To 29
+                    If i < 30 Then
+                        For j = i + 1 To 30
                             tmpretStr = tmpretStr & ","
                         Next
                     End If
@@ -729,8 +731,8 @@ Partial Public Class NaNoProtocol
                         End If
                     Next
 
-                    If i < 29 Then
-                        For j = i + 1 To 29
+                    If i < 30 Then
+                        For j = i + 1 To 30
                             tmpretStr = tmpretStr & ","
                         Next
                     End If
