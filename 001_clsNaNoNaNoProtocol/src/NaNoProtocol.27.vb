@@ -230,6 +230,7 @@ Partial Public Class NaNoProtocol
                 If strNI = "G1" Then
                     ' A "B" or "F" at position 23 leaves the latitude and longitude blank.
                     If Mid(strTAGTMDate, 23, 1) = "B" Or Mid(strTAGTMDate, 23, 1) = "F" Then
+                        strGPSAnio = ""
                         strLatitud = ""
                         strLongitud = ""
                         strFechaTag = ""
@@ -325,6 +326,7 @@ Partial Public Class NaNoProtocol
                 ElseIf CStr(CInt("&H" & Mid(strTAGTMDate, 21, 2)) And 3) = "2" Then
                     strCodeDesc = strCodeDesc & Mid(strTAGTMDate, 1, TAGSIZE) & "," & strFecha & "," & strHoras & "," & strMinutos & "," & strSegundos & "," & strAnio & ",OUT," & (Right("00" & CStr(lngTAGConfig), 2)) & "," & strHeader & "," & Trim(strLatitud) & "," & Trim(strLongitud) & "," & Trim(strFechaTag) & ";"
                 ElseIf CStr(CInt("&H" & Mid(strTAGTMDate, 21, 2)) And 3) = "3" Then
+                    strEventType = ""
                     If lngTAGConfig = 0 Then
                         strEventType = "GPSPOS"
                     ElseIf lngTAGConfig = 1 Then
