@@ -16,6 +16,7 @@ Partial Public Class NaNoProtocol
     '--- Ethernet TCP/IP field
 #End Region
 #Region "--- Events"
+    Private ReadOnly _RxMessageLock As New Object()
 
     Private Sub LocalSerialPort_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles LocalSerialPort.DataReceived
         Try
@@ -23,7 +24,9 @@ Partial Public Class NaNoProtocol
             ' SerialPort raises DataReceived on a worker thread, so RxMessage is appended here
             ' while the waiting loops read it on the caller's thread.
             Dim strNow As String = LocalSerialPort.ReadExisting()
-            RxMessage &= strNow
+            SyncLock _RxMessageLock
+                RxMessage &= strNow
+            End SyncLock
             If _boolUseCOMStreaming Then
                 ' Each chunk is logged as received, so the stream keeps the chunk boundaries
                 ' rather than whole messages.
@@ -31,7 +34,8 @@ Partial Public Class NaNoProtocol
             End If
             RxON = False
         Catch ex As Exception
-
+            RxON = False
+            If boolShowError Then MsgBox(ex.Message)
         End Try
         Application.DoEvents()
     End Sub
@@ -40,7 +44,9 @@ Partial Public Class NaNoProtocol
         Try
             RxON = True
             Dim strNow As String = OUTSerialPort.ReadExisting()
-            RxMessage &= strNow
+            SyncLock _RxMessageLock
+                RxMessage &= strNow
+            End SyncLock
 
             If _boolUseCOMStreaming Then
                 _lstCOMStreaming.AddValue(strNow, clsSerialCOMStreamingSingleValue.eVerso.Rx)
@@ -48,7 +54,8 @@ Partial Public Class NaNoProtocol
 
             RxON = False
         Catch ex As Exception
-
+            RxON = False
+            If boolShowError Then MsgBox(ex.Message)
         End Try
         Application.DoEvents()
     End Sub
@@ -56,7 +63,9 @@ Partial Public Class NaNoProtocol
         Try
             RxON = True
             Dim strNow As String = INSerialPort.ReadExisting()
-            RxMessage &= strNow
+            SyncLock _RxMessageLock
+                RxMessage &= strNow
+            End SyncLock
             '--- accoda alla serie letture
             If _boolUseCOMStreaming Then
                 _lstCOMStreaming.AddValue(strNow, clsSerialCOMStreamingSingleValue.eVerso.Rx)
@@ -64,7 +73,8 @@ Partial Public Class NaNoProtocol
 
             RxON = False
         Catch ex As Exception
-
+            RxON = False
+            If boolShowError Then MsgBox(ex.Message)
         End Try
         Application.DoEvents()
     End Sub
@@ -100,9 +110,9 @@ Partial Public Class NaNoProtocol
 
         '---     Reading Available Chars into a Char() Array...
         Dim TempRxString As New System.Text.StringBuilder
-        ' This checks only CanRead, so Read waits until data arrives or the peer closes. A
-        ' zero-byte read adds an empty string.
-        If TCPIPNetStr.CanRead Then
+        ' Available > 0 means bytes are already waiting, so the first Read returns without
+        ' blocking.
+        If TCPIPNetStr.CanRead AndAlso TCPIPClient.Available > 0 Then
             '---------------------------------
             '--- effettua lettura multi parte
             '--- ex XOnlineParent
@@ -378,7 +388,9 @@ noT1:
 
         ' Clearing before the write, not after, keeps a fast reply from being erased; anything
         ' still unread from an earlier exchange is discarded here.
-        RxMessage = ""
+        SyncLock _RxMessageLock
+            RxMessage = ""
+        End SyncLock
         Try
             If CallingFormName = "TCPIP" Then
                 '--- Network Connection
@@ -546,7 +558,9 @@ noT1:
             End If
         End If
 
-        RxMessage = ""
+        SyncLock _RxMessageLock
+            RxMessage = ""
+        End SyncLock
         Try
             If CallingFormName = "TCPIP" Then
                 If IsNetOn Then
@@ -580,6 +594,7 @@ noT1:
                 _lstCOMStreaming.AddValue(TxMessage & vbCrLf, clsSerialCOMStreamingSingleValue.eVerso.Tx)
             End If
         Catch ex As Exception
+            TxON = False
             If boolShowError Then MsgBox(ex.Message)
         End Try
     End Sub
