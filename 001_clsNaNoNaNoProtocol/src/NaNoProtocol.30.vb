@@ -118,7 +118,7 @@ Partial Public Class NaNoProtocol
                         Else
                             ' The time threshold goes out as hex padded to four digits. For
                             ' example "90" becomes "005A".
-                            strTimeValue = Hex(strTimeValue)
+                            If strTimeValue <> "3FFF" Then strTimeValue = Hex(strTimeValue)
                             strReplyGPRSLetter = strReplyGPRSLetter & strTimeValue.ToString.PadLeft(4, "0"c)
                         End If
                     End If
@@ -298,7 +298,7 @@ INPUTEND:
                                 Application.DoEvents()
                             End Try
 
-                            strTimeValue = Hex(strTimeValue)
+                            If strTimeValue <> "3FFF" Then strTimeValue = Hex(strTimeValue)
                             strWDMonthString = strTimeValue.ToString.PadLeft(4, "0"c)
                         End If
                     End If
