@@ -346,7 +346,7 @@ Partial Public Class NaNoProtocol
 				Busy = True
 				' After a failed read nothing is written and the function returns False. DoEvents
 				' only lets the window process pending messages.
-				If strDummy = "ERROR" Then
+				If strDummy = "ERROR" OrElse strDummy = "" Then
 					System.Windows.Forms.Application.DoEvents()
 				Else
 					' strALL holds reply positions 5 to 12, so these are positions 5-6 and 7-8.
@@ -383,7 +383,7 @@ Partial Public Class NaNoProtocol
 				Busy = False
 				strDummy = privGetBatteryAlertSettings("", "")
 				Busy = True
-				If strDummy = "ERROR" Then
+				If strDummy = "ERROR" OrElse strDummy = "" Then
 					System.Windows.Forms.Application.DoEvents()
 				Else
 					strNewSMSAlertLow = Mid(strALL, 1, 2)
@@ -665,7 +665,7 @@ Partial Public Class NaNoProtocol
 				Busy = False
 				strDummy = privGetGPRSPanicAlertSettings(DeviceDestination, DeviceSource)
 				Busy = True
-				If strDummy = "ERROR" Then
+				If strDummy = "ERROR" OrElse strDummy = "" Then
 					System.Windows.Forms.Application.DoEvents()
 				Else
 					' strAIU holds reply positions 5 to 12. Its first four characters are passed
@@ -684,7 +684,7 @@ Partial Public Class NaNoProtocol
 				Busy = False
 				strDummy = privGetGPRSPanicAlertSettings("", "")
 				Busy = True
-				If strDummy = "ERROR" Then
+				If strDummy = "ERROR" OrElse strDummy = "" Then
 					System.Windows.Forms.Application.DoEvents()
 				Else
 					strSMSPhoneNoID_PanicAlert = Mid(strAIU, 1, 4)
