@@ -193,9 +193,9 @@ Partial Public Class NaNoProtocol
                 ' The getter sets Busy back to False when it finishes, so it is raised again here
                 ' to keep the rest of this write guarded.
                 Busy = True
-                ' A failed read gives "ERROR". Nothing is written then and the function returns
-                ' False. DoEvents only lets pending window messages run.
-                If strSettings = "ERROR" Then
+                ' A failed read gives "ERROR", or "" when the read threw. Nothing is written then
+                ' and the function returns False. DoEvents only lets pending window messages run.
+                If strSettings = "ERROR" Or strSettings = "" Then
                     Application.DoEvents()
                 Else
                     ' strAIU holds the 8 characters read after "AIU,". The first four are replaced
@@ -212,7 +212,7 @@ Partial Public Class NaNoProtocol
                 Busy = False
                 strSettings = privGetNoMovementAlertSettings("", "")
                 Busy = True
-                If strSettings = "ERROR" Then
+                If strSettings = "ERROR" Or strSettings = "" Then
                     Application.DoEvents()
                 Else
                     strAIUData = Mid(strAIU, 5)
@@ -733,9 +733,9 @@ Partial Public Class NaNoProtocol
                 ' The getter sets Busy back to False when it finishes, so it is raised again here
                 ' to keep the rest of this write guarded.
                 Busy = True
-                ' A failed read gives "ERROR". Nothing is written then and the function returns
-                ' False. DoEvents only lets pending window messages run.
-                If strSettings = "ERROR" Then
+                ' A failed read gives "ERROR", or "" when the read threw. Nothing is written then
+                ' and the function returns False. DoEvents only lets pending window messages run.
+                If strSettings = "ERROR" Or strSettings = "" Then
                     Application.DoEvents()
                 Else
                     ' The first five characters of strAIU are kept and followed by the three
@@ -752,7 +752,7 @@ Partial Public Class NaNoProtocol
                 Busy = False
                 strSettings = privGetVerticalityAlertSettings("", "")
                 Busy = True
-                If strSettings = "ERROR" Then
+                If strSettings = "ERROR" Or strSettings = "" Then
                     Application.DoEvents()
                 Else
                     strAIUData = Mid(strAIU, 1, 5)
