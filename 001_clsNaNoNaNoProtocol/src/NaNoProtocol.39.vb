@@ -20,6 +20,7 @@ Partial Public Class NaNoProtocol
             privWriteWTConfig = True
             Exit Function
         End If
+        Dim boolBusyTaken As Boolean = False
         Try
             privWriteWTConfig = False
             Dim objSR As StreamReader
@@ -108,6 +109,7 @@ Partial Public Class NaNoProtocol
             asData(0) = ""
             strDevice = strConfigSourceFileNameWithPath
             objSR = New StreamReader(strDevice)
+            Try
             intCounterEprom = -1
             Do Until objSR.EndOfStream
                 strLetto = objSR.ReadLine()
@@ -274,8 +276,9 @@ Partial Public Class NaNoProtocol
                     End If
                 End If
             Loop
-
-            objSR.Close()
+            Finally
+                objSR.Close()
+            End Try
 
             ' The file is rejected if its checksum does not match the device type. It is also
             ' rejected if the device type and the file version fall on opposite sides of
@@ -295,8 +298,13 @@ Partial Public Class NaNoProtocol
 
 ' Waits for any other send holding Busy. From here on, every exit path clears Busy again.
 Retry:
-            If Busy Then GoTo Retry
+            If Busy Then
+                System.Windows.Forms.Application.DoEvents()
+                System.Threading.Thread.Sleep(1)
+                GoTo Retry
+            End If
             Busy = True
+            boolBusyTaken = True
 
             For int1 = 0 To lngMemLoc - 1
                 ' The byte count is zero-padded to six digits, so "16" becomes "000016".
@@ -406,13 +414,13 @@ Retry:
         Catch ex As Exception
             ' Any exception ends here, including bad hex digits, a non-numeric version or too many
             ' parameters. It shows the message and returns False.
-            Busy = False
+            If boolBusyTaken Then Busy = False
             If boolShowError Then MsgBox(ex.Message)
             Err.Clear()
             Exit Function
         End Try
 Continua:
-        Busy = False
+        If boolBusyTaken Then Busy = False
         If boolShowError Then MsgBox("Error!", MsgBoxStyle.Critical, "")
         Err.Clear()
         Exit Function
