@@ -298,12 +298,11 @@ Partial Public Class NaNoProtocol
 
 ' Waits for any other send holding Busy. From here on, every exit path clears Busy again.
 Retry:
-            If Busy Then
+            If Not TryTakeBusy() Then
                 System.Windows.Forms.Application.DoEvents()
                 System.Threading.Thread.Sleep(1)
                 GoTo Retry
             End If
-            Busy = True
             boolBusyTaken = True
 
             For int1 = 0 To lngMemLoc - 1

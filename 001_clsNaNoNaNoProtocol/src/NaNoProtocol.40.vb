@@ -109,7 +109,7 @@ Partial Public Class NaNoProtocol
         Try
             ' While another operation holds Busy, no serial write is made and the timer is left
             ' running, so the next tick retries. Only the TCP alive packet goes out here.
-            If Busy Then
+            If Not TryTakeBusy() Then
                 'if there is TCPIPWT open, send always an ALIVE packet.
                 If TCPIPClient.Connected Then
                     ' This uses TxMessageGPRSAlive rather than TxMessage, which the command in
@@ -123,7 +123,6 @@ Partial Public Class NaNoProtocol
             ' System.Timers.Timer raises Elapsed on pool threads. Disabling it for the duration
             ' keeps a slow write from overlapping the next tick.
             TimerCOMIsOpenWT.Enabled = False
-            Busy = True
             If privAutoKeepConnection Then
                 If LocalSerialPort.IsOpen Then
                     ' TxMessage is one shared field that WriteSerial2 sends, so it is set again
@@ -223,6 +222,17 @@ Partial Public Class NaNoProtocol
 
 #Region "FLAGS che pilotano . ThreadPrincipale,; Thread che prende i dati; thread di sincronizzazioneTime, eventi ricezione WT"
     Dim Busy As Boolean = False
+    Private ReadOnly BusyLock As New Object
+
+    Private Function TryTakeBusy() As Boolean
+        SyncLock BusyLock
+            If Busy Then
+                Return False
+            End If
+            Busy = True
+            Return True
+        End SyncLock
+    End Function
     Dim RxON As Boolean = False
     Dim TxON As Boolean = False
 
@@ -258,10 +268,9 @@ Partial Public Class NaNoProtocol
         Dim strGSMStatus As String = "GSMOFF"
         retValue = ""
         Try
-            If Busy Then
+            If Not TryTakeBusy() Then
                 Return retValue
             End If
-            Busy = True
             strResponse = cmdYGG(CommType, TCPIPDestSerialNo, TCPIPMySerialNo)
             If Mid(strResponse, 1, 3) = "YGG" Then
                 ' Data starts at the fifth character, skipping "YGG" plus the character after it.
@@ -298,10 +307,9 @@ Partial Public Class NaNoProtocol
         strParam = "00"
         retValue = False
         Try
-            If Busy Then
+            If Not TryTakeBusy() Then
                 Return retValue
             End If
-            Busy = True
             ' The parameter is "00" followed by the flag, so "001" for on and "000" for off.
             strParam = "00"
             If boolGSMOn Then
