@@ -223,9 +223,9 @@ Partial Public Class NaNoProtocol
             Else
                 If FromScheduling Then
                     ' In scheduled mode the echoed command is looked for, and the text is kept
-                    ' from 11 characters after its start.
+                    ' from its start.
                     If InStr(1, RxMessageOUT, CharUsedForComm & "<MTL") > 0 Then
-                        RxMessageOUT = Mid$(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<MTL") + 11)
+                        RxMessageOUT = Mid$(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<MTL"))
                         Exit Do
                     Else
                         ScheduleCount += 1
@@ -448,7 +448,7 @@ GestErr:
             Else
                 If FromScheduling Then
                     If InStr(1, RxMessageOUT, CharUsedForComm & "=NLT") > 0 Then
-                        RxMessageOUT = Mid$(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "=NLT") + 11)
+                        RxMessageOUT = Mid$(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "=NLT"))
                         Exit Do
                     Else
                         ScheduleCount += 1
@@ -672,7 +672,7 @@ GestErr:
             Else
                 If FromScheduling Then
                     If InStr(1, RxMessageOUT, CharUsedForComm & "=VER") > 0 Then
-                        RxMessageOUT = Mid$(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "=VER") + 11)
+                        RxMessageOUT = Mid$(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "=VER"))
                         Exit Do
                     Else
                         ScheduleCount += 1
