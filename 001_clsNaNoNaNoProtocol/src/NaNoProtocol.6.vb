@@ -167,7 +167,7 @@ ERR_cmdORG:
                 If FromScheduling = True Then
                     ' $NaNoOK:{0001,2008-04-07 12:22:41,DWN,30}
                     If InStr(1, RxMessageOUT, CharUsedForComm + "<ORG") > 0 Then
-                        RxMessageOUT = Mid$(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm + "=ORG") + 11)
+                        RxMessageOUT = Mid$(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm + "<ORG"))
                         ' $NaNoOK:{ORG:3B,00,07,08,11,16,58,0
                         Exit Do
                     Else
@@ -719,9 +719,9 @@ A_POSTO1:
             If Mid(rmsg, 1, 5) = CharUsedForComm + "<LTR" Then
 
                 Dim iniPos As Integer = InStr(1, rmsg, vbCrLf)
-                ' The split starts at the first CRLF itself, so the first element begins with
-                ' vbCrLf. Example: "<LTR" & vbCrLf & "1,2" gives {vbCrLf & "1", "2"}.
-                matrStr = Split(Mid(rmsg, iniPos), ",")
+                ' The split starts just after the first CRLF. Example: "<LTR" & vbCrLf & "1,2"
+                ' gives {"1", "2"}.
+                matrStr = Split(Mid(rmsg, iniPos + 2), ",")
                 newMessage = "LTRDWNOK"
             Else
                 ' segnalo che non e' arrivato
