@@ -443,7 +443,7 @@ GoBack:
             ' A scheduled reply is parsed only once "NG-" appears in the buffer. Otherwise the
             ' command is sent again while tCount is below 6.
             If InStr(1, RxMessageOUT, "NG-") > 0 Then
-                RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm + "<SET_WT") + TAGSIZE)
+                RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm + "<SETWT"))
             Else
                 tCount = tCount + 1
                 If (tCount >= 6) Then
@@ -459,9 +459,9 @@ GoBack:
 
         'ECHO=CharUsedForComm + "<SETWT" & vbCrLf  RISPOSTA=@SETWT:<<NG-1:quaranta:>*!<cr><lf>
         CheckRx = RxMessageOUT
-        ' 8 characters are compared with CharUsedForComm plus the 7 of "<SET_WT", so
+        ' 7 characters are compared with CharUsedForComm plus the 6 of "<SETWT", so
         ' CharUsedForComm must be one character.
-        If Mid(CheckRx, 1, 8) = CharUsedForComm + "<SET_WT" Then
+        If Mid(CheckRx, 1, 7) = CharUsedForComm + "<SETWT" Then
             ' The first TAGSIZE (10) characters are skipped, and the value runs from position 11
             ' up to, but not including, the next CrLf. If that CrLf is at position 25, the length
             ' is 14.
@@ -555,11 +555,10 @@ GoBack:
         'in caso di Scheduling, visto che può partire un SendAgenda che mi inserisce l'eco
         'della Agenda in RxMessageOUT allora io passo direttamente a RxMessage, poi dopo vedo che risposta sia
         If FromScheduling Then
-            ' In the scheduled path the buffer is cut to start TAGSIZE characters past the echoed
-            ' command, which drops any earlier text. Without the echo the command is resent while
-            ' tCount stays below 6.
-            If InStr(1, RxMessageOUT, CharUsedForComm + ">SET_WT") > 0 Then
-                RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm + ">SET_WT") + TAGSIZE)
+            ' In the scheduled path the buffer is cut to start at the echoed command, which drops
+            ' any earlier text. Without the echo the command is resent while tCount stays below 6.
+            If InStr(1, RxMessageOUT, CharUsedForComm + ">SETWT") > 0 Then
+                RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm + ">SETWT"))
             Else
                 tCount = tCount + 1
                 If (tCount >= 6) Then
@@ -570,7 +569,7 @@ GoBack:
         End If
 
         CheckRx = RxMessageOUT
-        If Mid(CheckRx, 1, 8) = CharUsedForComm + ">SET_WT" Then   'se torna indietro al punto GoBack potrebbe ricadevi qua se contestualmente rientra anche la risposta ad una 
+        If Mid(CheckRx, 1, 7) = CharUsedForComm + ">SETWT" Then   'se torna indietro al punto GoBack potrebbe ricadevi qua se contestualmente rientra anche la risposta ad una 
             Dim posiinizio As Integer = TAGSIZE
             Dim posiok As Integer = InStr(posiinizio + 1, CheckRx, vbCrLf)
             Dim strRis As String
@@ -739,10 +738,10 @@ GoBack:
         'in caso di Scheduling, visto che può partire un SendAgenda che mi inserisce l'eco
         'della Agenda in RxMessageOUT allora io passo direttamente a RxMessage, poi dopo vedo che risposta sia
         If FromScheduling Then
-            ' This works as in cmdSET_WTWRemote: the buffer is cut TAGSIZE characters past the
-            ' echo, or the command is resent while tCount is below 6.
+            ' This works as in cmdSET_WTWRemote: the buffer is cut to start at the echo, or the
+            ' command is resent while tCount is below 6.
             If InStr(1, RxMessageOUT, CharUsedForComm + "<AIU") > 0 Then
-                RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm + "<AIU") + TAGSIZE)
+                RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm + "<AIU"))
             Else
                 tCount = tCount + 1
                 If (tCount >= 6) Then
