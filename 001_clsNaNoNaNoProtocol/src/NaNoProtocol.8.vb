@@ -805,9 +805,9 @@ ErrorHandle:
             End If
             If FromScheduling = True Then 'Per la Scheduling ho bisogno del PRUM lo tiro fuori
                 If InStr(1, RxMessageOUT, CharUsedForComm & "<PRUM") > 0 Then
-                    ' Keeps the text starting 13 characters past the beginning of the echo. The
+                    ' Keeps the text starting at the beginning of the echo. The
                     ' header check below then runs on this shortened text.
-                    RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<PRUM") + 13)
+                    RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<PRUM"))
                     Exit Do
                 Else
                     numtentativi = numtentativi + 1
