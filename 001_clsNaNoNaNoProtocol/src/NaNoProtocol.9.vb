@@ -178,10 +178,10 @@ Reinvia:
 
             If FromScheduling Then
                 If InStr(1, RxMessageOUT, CharUsedForComm & "<TAUM", vbBinaryCompare) > 0 Then
-                    ' Keeps the text that starts 13 characters after the echo's first character.
+                    ' Keeps the text that starts at the echo's first character.
                     ' For example, an echo at position 4 leaves a tail that begins at the old
-                    ' position 17. Later lines see only this tail.
-                    RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<TAUM", vbBinaryCompare) + 13)
+                    ' position 4. Later lines see only this tail.
+                    RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<TAUM", vbBinaryCompare))
                     Exit Do
                 Else
                     NumeroDiTentativi = NumeroDiTentativi + 1
@@ -651,7 +651,7 @@ Reinvia:
 
             If FromScheduling Then
                 If InStr(1, RxMessageOUT, CharUsedForComm & "<PRIM", vbBinaryCompare) > 0 Then
-                    RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<PRIM", vbBinaryCompare) + 13)
+                    RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<PRIM", vbBinaryCompare))
                     Exit Do
                 Else
                     NumeroDiTentativi = NumeroDiTentativi + 1
@@ -1093,7 +1093,7 @@ Reinvia:
 
             If FromScheduling Then
                 If InStr(1, RxMessageOUT, CharUsedForComm & "<TAIM", vbBinaryCompare) > 0 Then
-                    RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<TAIM", vbBinaryCompare) + 13)
+                    RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<TAIM", vbBinaryCompare))
                     Exit Do
                 Else
                     NumeroDiTentativi = NumeroDiTentativi + 1
