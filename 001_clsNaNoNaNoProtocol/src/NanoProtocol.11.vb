@@ -527,7 +527,6 @@ Private Function cmdKFRemote(ByVal strFun As String, Optional ByVal FromScheduli
         ' calls pass 3 and give up on the first failure.
         Num = 6
     Else
-L0:
         Num = 3
     End If
     iNumRetry = 0
@@ -555,9 +554,9 @@ L0:
             If FromScheduling = True Then
                 If InStr(1, RxMessageOUT, CharUsedForComm & "<KF") > 0 Then
                     ' In scheduled mode a reply without the echoed command counts as a failed try.
-                    ' When the echo is found, the reply is cut to start 13 characters after where
+                    ' When the echo is found, the reply is cut to start where
                     ' the echo begins.
-                    Me.RxMessageOUT = Mid(Me.RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<KF") + 13)
+                    Me.RxMessageOUT = Mid(Me.RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<KF"))
                     Exit Do
                 Else
                     iNumRetry = iNumRetry + 1
@@ -592,6 +591,7 @@ L0:
     Me.RxMessageOUT = ""
     cmdKFRemote = RisRx
 
+L0:
 End Function
 
 
@@ -693,7 +693,6 @@ L0:
         If FromScheduling = True Then
             Num = 6
         Else
-L0:
             Num = 3
         End If
 
@@ -749,6 +748,7 @@ L0:
         cmdKFWRemote = RisRx
 
 
+L0:
     End Function
 
     Private Function cmdGDOLD(ByVal strFun As String, ByVal strAddress As String, ByVal strNumData As String, Optional ByVal CallingFormName As String = "") As String
