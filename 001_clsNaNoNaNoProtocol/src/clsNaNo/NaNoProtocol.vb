@@ -53,7 +53,7 @@ Partial Public Class NaNoProtocol
                     ' Token 8 is an index into matrFuso, and token 7 is not used. A non-numeric or
                     ' out-of-range index raises and is caught below.
                     strFuso = matrFuso(tokens(8))
-                    If Not IsDate(strData & " " & strOra) Then
+                    If Not DateTime.TryParseExact(strData & " " & strOra, "dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, Nothing) Then
                         boolIsValid = False
                         StrValid = "!!"
                     Else
@@ -74,7 +74,7 @@ Partial Public Class NaNoProtocol
                     strData = Right("00" & tokens(1), 2) & "/" & Right("00" & tokens(2), 2) & "/20" & Right("00" & tokens(3), 2)
                     strOra = Right("00" & tokens(4), 2) & ":" & Right("00" & tokens(5), 2) & ":" & Right("00" & tokens(6), 2)
                     strFuso = matrFuso(tokens(8))
-                    If Not IsDate(strData & " " & strOra) Then
+                    If Not DateTime.TryParseExact(strData & " " & strOra, "dd/MM/yyyy HH:mm:ss", Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, Nothing) Then
                         boolIsValid = False
                         StrValid = "!!"
                     Else
@@ -258,7 +258,7 @@ Partial Public Class NaNoProtocol
             End If
 
             'check whether tag is valid
-            If BUFTipo = "ERROR" Then Busy = False : Exit Function
+            If BUFTipo = "ERROR" Then privGetLastGPSPositions = "ERROR" : Busy = False : Exit Function
 
             If CommType = "TCPIP" Then
                 ' Over TCPIP, the newest firmware format is assumed, so the branch at 322 always
