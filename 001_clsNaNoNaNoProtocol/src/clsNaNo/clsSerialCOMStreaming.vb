@@ -40,7 +40,9 @@ Public Class clsSerialCOMStreaming
     End Sub
 
     Public Sub clearAll()
-        Me.Clear()
+        SyncLock COMStreamingLock
+            Me.Clear()
+        End SyncLock
     End Sub
 
 End Class
