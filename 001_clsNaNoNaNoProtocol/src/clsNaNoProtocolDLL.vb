@@ -11,6 +11,7 @@ Partial Public Class NaNoProtocol
     ''' <param name="strConfigDestinationFileNameWithPath">Insert the FileName of Configuration file to create</param>
     ''' <returns></returns>
     Private Function privReadNNConfig(ByVal strConfigDestinationFileNameWithPath As String) As Boolean
+        Dim stmConfig As StreamWriter = Nothing
         Try
             ' Stays False unless every device command and the whole file write succeed.
             privReadNNConfig = False
@@ -32,7 +33,6 @@ Partial Public Class NaNoProtocol
             Dim bytMsgID2 As Integer
 
             Dim StrConfFileName As String
-            Dim stmConfig As StreamWriter
             Dim strConfigName As String
             Dim strMemoriaLetta As String
             Dim strTipoWTOrigineCrittatoEnc As String
@@ -243,6 +243,12 @@ Partial Public Class NaNoProtocol
 
         Catch ex As Exception
             Busy = False
+            If stmConfig IsNot Nothing Then
+                Try
+                    stmConfig.Close()
+                Catch
+                End Try
+            End If
             ' The caller only sees False when boolShowError is off.
             If boolShowError Then MsgBox(ex.Message)
         End Try
@@ -263,6 +269,8 @@ ErrorMessage:
     ''' <param name="strConfigSourceFileNameWithPath">It insert file name of configuration file to use to configure the device (Complete path name)</param>
     ''' <returns></returns>
     Private Function privWriteNNConfig(ByVal strConfigSourceFileNameWithPath As String) As Boolean
+        Dim sr As StreamReader = Nothing
+        Dim boolBusyTaken As Boolean = False
         Try
             privWriteNNConfig = False
 
@@ -273,7 +281,6 @@ ErrorMessage:
             Dim memoryData() As String
             Dim indexMemory As Long
             Dim adress As Long
-            Dim sr As StreamReader
 
             Dim strRisposta As String
             Dim strOpString, strOpData As String
@@ -379,6 +386,7 @@ ErrorMessage:
                     ' command.
                     If InStr(UCase(strLeggiRiga), "~* CHECKSUM:") > 0 Then
                         If boolShowError Then MsgBox("The selected config file is not good for the device connected!", MsgBoxStyle.Critical, "")
+                        sr.Close()
                         Exit Function
                     Else
                         ' Any other "~" line is header text and is ignored.
@@ -431,9 +439,12 @@ ErrorMessage:
             sr.Close()
 
 WaitFreeSerial:
-            ' Loops with no delay or yield until Busy is cleared elsewhere.
-            If Busy Then GoTo WaitFreeSerial
-            Busy = True
+            If Not TryTakeBusy() Then
+                System.Windows.Forms.Application.DoEvents()
+                System.Threading.Thread.Sleep(1)
+                GoTo WaitFreeSerial
+            End If
+            boolBusyTaken = True
 
 
             For i = 0 To indexMemory - 1
@@ -514,7 +525,8 @@ WaitFreeSerial:
             privWriteNNConfig = True
 
         Catch ex As Exception
-            Busy = False
+            If boolBusyTaken Then Busy = False
+            If sr IsNot Nothing Then sr.Close()
             If boolShowError Then MsgBox(ex.Message)
             Err.Clear()
         End Try
@@ -523,7 +535,8 @@ WaitFreeSerial:
 ' Reached by GoTo on any bad line or reply. The device may already hold some of the written
 ' blocks.
 ErrorMessage:
-        Busy = False
+        If boolBusyTaken Then Busy = False
+        If sr IsNot Nothing Then sr.Close()
 
         If boolShowError Then MsgBox("Error!", MsgBoxStyle.Critical, "")
         Err.Clear()
