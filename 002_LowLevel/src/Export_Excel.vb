@@ -18,7 +18,7 @@ Public Class Export_Excel
                 ' string "0". Columns without the property are exported.
                 If CStr(dt.Columns(i).ExtendedProperties("isexportable")) <> "0" Then
                     s &= vbCrLf & "<td class=""header"">"
-                    s &= dt.Columns(i).Caption
+                    s &= System.Net.WebUtility.HtmlEncode(dt.Columns(i).Caption)
                     s &= "</td>"
                 End If
             Next
@@ -32,7 +32,7 @@ Public Class Export_Excel
                     ' The text class sets mso-number-format to @, so Excel keeps values as text,
                     ' for example leading zeros in codes.
                     s &= vbCrLf & "<td class=""text"">"
-                    s &= CType(r(i), String)
+                    s &= System.Net.WebUtility.HtmlEncode(If(IsDBNull(r(i)), "", CStr(r(i))))
                     s &= "</td>"
                 End If
             Next
