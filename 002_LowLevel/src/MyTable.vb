@@ -59,9 +59,10 @@ Public MustInherit Class MyTable(Of MyDataRow As System.Data.DataRow)
 	''' </summary>
 	Protected Sub New(ByVal info As System.Runtime.Serialization.SerializationInfo, ByVal context As System.Runtime.Serialization.StreamingContext)
 		MyBase.New(info, context)
-		' m_TableName is not set on this path, so InitDataTable receives "tb".
+		' The base constructor restores the name and columns; an empty name becomes "tb".
+		m_TableName = TableName
 		If m_TableName = "" Then m_TableName = "tb"
-		InitDataTable(m_TableName)
+		If Columns.Count = 0 Then InitDataTable(m_TableName)
 	End Sub
 	''' <summary>
 	''' Restituisce il tipo della DataRow
