@@ -14,6 +14,7 @@ Public Class Read_Dev_Manager
 
     Public Sub CalcolaDati(ByRef dt As Read_Dev_Table)
         Dim order As Integer = 0
+        m_AutomaticallyYearModified = False
         For Each dr As Read_Dev_Row In dt.Rows
             CalcolaRow(dr)
             If m_AutomaticallyYearModified Then
