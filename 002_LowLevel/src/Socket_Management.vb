@@ -62,9 +62,16 @@ Public Class Socket_Management
         Dim waitHandle As System.Threading.WaitHandle = result.AsyncWaitHandle
 
         If result.AsyncWaitHandle.WaitOne(timeWaitOne, False) Then
+            Try
+                clientSocketLocal.EndConnect(result)
+            Catch ex As SocketException
+                clientSocketLocal.Close()
+                Return False
+            End Try
             localStream = clientSocketLocal.GetStream()
         Else
             'Timed out
+            clientSocketLocal.Close()
             Throw New TimeoutException()
         End If
 
