@@ -31,7 +31,7 @@ Public Class mySendMail
         If validateField() <> EnumSendMail.DatiOK Then Return validateField()
 
         Try
-            Dim mMsg As New MailMessage
+            Using mMsg As New MailMessage
 
             mMsg.From = New MailAddress(m_Email_Mittente, m_NomeDaVisualizzare)
             ' To.Add accepts a comma-separated list, while CC and CCN are each parsed by
@@ -62,7 +62,7 @@ Public Class mySendMail
             If m_CC <> "" Then mMsg.CC.Add(New MailAddress(m_CC))
             If m_CCN <> "" Then mMsg.Bcc.Add(New MailAddress(m_CCN))
 
-            Dim smtp As New System.Net.Mail.SmtpClient(m_ServerSMTP)
+            Using smtp As New System.Net.Mail.SmtpClient(m_ServerSMTP)
             smtp.UseDefaultCredentials = False
 
             If m_RichiestaAutenticazione Then
@@ -77,6 +77,8 @@ Public Class mySendMail
 
             smtp.Port = m_PortaSMTP
             smtp.Send(mMsg)
+            End Using
+            End Using
 
 
         Catch ex As Exception
