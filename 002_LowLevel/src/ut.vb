@@ -186,6 +186,7 @@ Public Class ut
         Dim count As Integer = 1
         Dim streamWrite As IO.FileStream = Nothing
         Dim zipInStream As New ICSharpCode.SharpZipLib.Zip.ZipInputStream(New IO.FileStream(zipFilename, IO.FileMode.Open, IO.FileAccess.Read))
+        Try
         Dim zipEntry As ICSharpCode.SharpZipLib.Zip.ZipEntry = zipInStream.GetNextEntry
         IO.Directory.CreateDirectory(ExtractDir)
         Dim baseFull As String = WithTrailingSeparator(IO.Path.GetFullPath(ExtractDir))
@@ -220,12 +221,14 @@ Public Class ut
             End Try
         Loop
 
+        Finally
         If Not zipInStream Is Nothing Then
             zipInStream.Close()
         End If
         If Not streamWrite Is Nothing Then
             streamWrite.Close()
         End If
+        End Try
 
     End Sub
 
@@ -245,6 +248,7 @@ Public Class ut
         Else
             zipFileReturn = ICSharpCode.SharpZipLib.Zip.ZipFile.Create(zipFileName)
         End If
+        Try
         zipFileReturn.BeginUpdate()
 
         Dim target As String
@@ -256,8 +260,10 @@ Public Class ut
             zipFileReturn.Add(f, target)
         Next
         zipFileReturn.CommitUpdate()
+        Finally
         zipFileReturn.Close()
         IO.Directory.SetCurrentDirectory(backupFolder)
+        End Try
     End Sub
 
     Public Shared Sub ZippaDirectory(ByVal folderToZip As String, ByVal zipFileName As String, ByVal folderOffset As String)
