@@ -12,8 +12,9 @@ Public Class xmlAdapter
         If element <> "" Then
             Dim reader As Xml.XmlReader
             reader = Xml.XmlReader.Create(m_filename)
+            Try
             reader.ReadToFollowing(element)
-            ris = reader.ReadString()
+            If attribute = "" Then ris = reader.ReadString()
             If attribute <> "" Then
                 If reader.MoveToAttribute(attribute) Then
                     ris = reader.GetAttribute(attribute)
@@ -21,7 +22,9 @@ Public Class xmlAdapter
                     ris = ""
                 End If
             End If
+            Finally
             reader.Close()
+            End Try
             reader = Nothing
         End If
         Return ris
@@ -35,12 +38,13 @@ Public Class xmlAdapter
         If elementMaster <> "" Then
             Dim i As Integer
             Dim reader As Xml.XmlReader = Xml.XmlReader.Create(m_filename)
+            Try
             i = 0
             reader.ReadToFollowing(elementMaster)
-            dt.Columns.Add(elementMaster)
+            If Not dt.Columns.Contains(elementMaster) Then dt.Columns.Add(elementMaster)
             reader.ReadToFollowing(elementChild)
             While reader.MoveToNextAttribute
-                dt.Columns.Add(reader.Name)
+                If Not dt.Columns.Contains(reader.Name) Then dt.Columns.Add(reader.Name)
             End While
             reader.Close()
             reader = Xml.XmlReader.Create(m_filename)
@@ -48,7 +52,7 @@ Public Class xmlAdapter
                 If reader.NodeType = Xml.XmlNodeType.Element And reader.Name = elementMaster Then
                     If attribute <> "" Then
                         reader.MoveToAttribute(attribute)
-                        attributeValue = reader.GetAttribute(attribute).ToString
+                        attributeValue = If(reader.GetAttribute(attribute), "")
                     End If
                 End If
 
@@ -56,7 +60,9 @@ Public Class xmlAdapter
                     sottoElementi(dt, reader, attributeValue, elementMaster, elementChild)
                 End If
             End While
+            Finally
             reader.Close()
+            End Try
             reader = Nothing
         End If
     End Sub
@@ -67,6 +73,7 @@ Public Class xmlAdapter
         dr = myDt.NewRow
         dr(master) = gr
         While xmlRead.MoveToNextAttribute
+            If Not myDt.Columns.Contains(xmlRead.Name) Then myDt.Columns.Add(xmlRead.Name)
             dr(xmlRead.Name) = xmlRead.GetAttribute(xmlRead.Name)
         End While
         myDt.Rows.Add(dr)
