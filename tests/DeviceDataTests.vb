@@ -69,6 +69,12 @@ Public Class DeviceDataTests
         Assert.Equal(New Date(2025, 12, 24, 10, 1, 53), r.ReadDate)
         Assert.Equal(Read_Dev_Row.enumReadType.ingresso, r.ReadType_Enum)
         Assert.True(manager.CheckData(dt))
+        ' A non-numeric year is corrected and the table flagged; a later clean batch is not flagged.
+        manager.LoadReadings("1,99002256DE,24,12,xx,10,01,53,I,3", dt, True)
+        Assert.True(dt.AutomaticallyYearModified)
+        Dim clean As New Read_Dev_Table()
+        manager.LoadReadings("1,99002256DE,24,12,25,10,01,53,I,3", clean, True)
+        Assert.False(clean.AutomaticallyYearModified)
 
         Call New Read_Dev_Manager_Renleren().LoadReadings("99002256DE,24,12,25,10,01,53,O,0,45.5,9.25,2025-12-24 10:00:00", dt)
         r = dt.Rows(0)

@@ -31,6 +31,8 @@ Public Class NaNoGprsTests
         Assert.Equal("P2P,60,08:30,250,DAILY,", nano.GetGPRSSettings())
         Assert.True(nano.SendSMSCommands())
         Assert.Equal("P2P,15,10:00,0,DAILY,", nano.GetGPRSSettings())
+        Assert.True(nano.SetGPRSSettings("P2P", False, "", True, "DAILY", "", "10:00"))
+        Assert.Equal("P2P,0,10:00,0,,,", nano.GetGPRSSettings())
         Assert.True(nano.SetGPRSSettings("P2P", False, "", True, "WEEKLY", "SU", "10:00"))
         Assert.Equal("P2P,0,10:00,0,WEEKLY,SU", nano.GetGPRSSettings())
         Assert.True(nano.SetGPRSSettings("P2P", False, "", True, "MONTHLY", "1st day of month", "10:00"))

@@ -52,9 +52,8 @@ Public Class NaNoSessionTests
     End Sub
 
     ''' <summary>
-    ''' GetClock's OK/!! flag is IsDate on "dd/MM/yyyy hh:mm:ss", which depends on the culture: this
-    ''' runs under it-IT, the culture the code was written for (15/12 is no date to en-US or the
-    ''' invariant culture).
+    ''' GetClock's OK/!! flag checks "dd/MM/yyyy HH:mm:ss" whatever the culture: this runs under
+    ''' it-IT, the culture the code was written for, then under the month-first invariant culture.
     ''' </summary>
     <Fact>
     Public Sub SetClockThenGetClockGivesTheTimeSetRunningOn()
@@ -67,6 +66,8 @@ Public Class NaNoSessionTests
             Assert.Equal({"15", "12", "2026", "04", "51"}, fields.Take(5))
             Assert.InRange(CInt(fields(5)), 2, 30)
             Assert.Equal({"+01.00", "OK"}, fields.Skip(6))
+            Thread.CurrentThread.CurrentCulture = CultureInfo.InvariantCulture
+            Assert.EndsWith(",OK", nano.GetClock())
             nano.NetworkDisconnect()
         Finally
             Thread.CurrentThread.CurrentCulture = culture
@@ -89,6 +90,7 @@ Public Class NaNoSessionTests
         nano = Gw.Connect("NX00009")
         nano.TCPIPNetworkRxTimeOut = 1
         Assert.Equal("ERROR", nano.GetSerialNo())
+        Assert.Equal("ERROR", nano.GetLastSingleGPSPosition())
         nano.NetworkDisconnect()
     End Sub
 End Class

@@ -19,6 +19,11 @@ Public Class SocketTests
         Dim server = StartServer("standard", port)
         Try
             Assert.False(New Socket_Management("", port, enumProtocol.standard).start())
+            Dim unused As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            unused.Start()
+            Dim refusing = CType(unused.LocalEndpoint, Net.IPEndPoint).Port
+            unused.Stop()
+            Assert.False(New Socket_Management("127.0.0.1", refusing, enumProtocol.standard).start())
 
             Dim sock As New Socket_Management("127.0.0.1", port, enumProtocol.standard)
             Assert.True(sock.start())
