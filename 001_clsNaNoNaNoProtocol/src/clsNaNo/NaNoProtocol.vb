@@ -212,19 +212,19 @@ Partial Public Class NaNoProtocol
                                              Optional ByVal DeviceDestination As String = "",
                                              Optional ByVal DeviceSource As String = "") As String
         Dim strDrz As String = ""
-        Dim sDatiLastGpsLongitude As String = ""
         Dim sDatiLastGpsLatitude As String = ""
+        Dim sDatiLastGpsLongitude As String = ""
         Dim DatiLastGps As String = "" 'Dati ultima posizione del tag XG
         Dim DatiTime As Long = 0
         Dim I, K As Integer
 
         'POSIZIONE
-        Dim sBufLons As String = ""
-        Dim sDatiLastGpsLavs As String = ""
-        Dim iPosDot1 As String = ""
-        Dim iPosDot2 As String = ""
-        Dim iPosDot3 As String = ""
-        Dim sBufDati2 As String = ""
+        Dim sGpsByte As String = ""
+        Dim sGpsYear As String = ""
+        Dim iGpsMonth As String = ""
+        Dim iGpsDay As String = ""
+        Dim iGpsHour As String = ""
+        Dim sGpsMinute As String = ""
         Dim strFW As String = ""
         Dim boolDati As Boolean = False
         Dim BUFTipo As String = ""
@@ -335,10 +335,10 @@ Partial Public Class NaNoProtocol
                             Try
                                 ' The first 8 hex digits are millionths of a degree offset by 90.
                                 ' For example, "05F5E100" = 100,000,000, and 100 - 90 gives 10.
-                                sDatiLastGpsLongitude = formattavirgolaepunto(Round(CDbl("&H" & Mid(matrPosGPS(I), 1, 8)) / 1000000 - 90, 6))
+                                sDatiLastGpsLatitude = formattavirgolaepunto(Round(CDbl("&H" & Mid(matrPosGPS(I), 1, 8)) / 1000000 - 90, 6))
                                 ' Hex digits 9-16 are millionths of a degree offset by 180. For
                                 ' example, "0ABA9500" = 180,000,000, which gives 0.
-                                sDatiLastGpsLatitude = formattavirgolaepunto(Round(CDbl("&H" & Mid(matrPosGPS(I), 9, 8)) / 1000000 - 180, 6))
+                                sDatiLastGpsLongitude = formattavirgolaepunto(Round(CDbl("&H" & Mid(matrPosGPS(I), 9, 8)) / 1000000 - 180, 6))
                                 ' Seconds since 1970 become FILETIME ticks: 10,000,000 ticks per
                                 ' second plus the ticks from 1601 to 1970. For example, 0 seconds
                                 ' gives 116444736000000000, which is 1970-01-01 UTC. FromFileTime
@@ -353,79 +353,79 @@ Partial Public Class NaNoProtocol
                         If InStr(BUFTipo, "G") > 0 Then
                             ' In the older format, the skip test is on the first character.
                             If Mid(matrPosGPS(I), 1, 1) = "B" Or Mid(matrPosGPS(I), 1, 1) = "F" Then Continue For
-                            ' Older firmware packs the fields into bits. The longitude is 28 bits:
+                            ' Older firmware packs the fields into bits. The latitude is 28 bits:
                             ' byte 1 << 20, byte 2 << 12, byte 3 << 4, and the high nibble of byte
                             ' 4.
                             For K = 0 To 6 Step 2
                                 If K = 0 Then
-                                    sBufLons = CLng("&H" & Mid(matrPosGPS(I), 1 + K, 2))
-                                    sDatiLastGpsLongitude = CLng(sBufLons) << 20
+                                    sGpsByte = CLng("&H" & Mid(matrPosGPS(I), 1 + K, 2))
+                                    sDatiLastGpsLatitude = CLng(sGpsByte) << 20
                                 ElseIf K = 2 Then
-                                    sBufLons = CLng("&H" & Mid(matrPosGPS(I), 1 + K, 2))
-                                    sDatiLastGpsLongitude = CLng(sDatiLastGpsLongitude) + (CLng(sBufLons) << 12)
+                                    sGpsByte = CLng("&H" & Mid(matrPosGPS(I), 1 + K, 2))
+                                    sDatiLastGpsLatitude = CLng(sDatiLastGpsLatitude) + (CLng(sGpsByte) << 12)
                                 ElseIf K = 4 Then
-                                    sBufLons = CLng("&H" & Mid(matrPosGPS(I), 1 + K, 2))
-                                    sDatiLastGpsLongitude = CLng(sDatiLastGpsLongitude) + (CLng(sBufLons) << 4)
+                                    sGpsByte = CLng("&H" & Mid(matrPosGPS(I), 1 + K, 2))
+                                    sDatiLastGpsLatitude = CLng(sDatiLastGpsLatitude) + (CLng(sGpsByte) << 4)
                                 ElseIf K = 6 Then
-                                    sBufLons = CLng("&H" & Mid(matrPosGPS(I), 1 + K, 2))
-                                    sDatiLastGpsLongitude = CLng(sDatiLastGpsLongitude) + (CLng(sBufLons) >> 4)
+                                    sGpsByte = CLng("&H" & Mid(matrPosGPS(I), 1 + K, 2))
+                                    sDatiLastGpsLatitude = CLng(sDatiLastGpsLatitude) + (CLng(sGpsByte) >> 4)
                                     ' The low nibble of byte 4 becomes the top 4 bits of the
-                                    ' 29-bit latitude value.
-                                    sDatiLastGpsLatitude = (CLng(sBufLons) And 15) << 25
-                                    sDatiLastGpsLongitude = CDbl(sDatiLastGpsLongitude) / 1000000 - 90
+                                    ' 29-bit longitude value.
+                                    sDatiLastGpsLongitude = (CLng(sGpsByte) And 15) << 25
+                                    sDatiLastGpsLatitude = CDbl(sDatiLastGpsLatitude) / 1000000 - 90
                                 End If
                             Next
 
                             For K = 0 To 6 Step 2
                                 If K = 0 Then
-                                    sBufLons = CLng("&H" & Mid(matrPosGPS(I), 9 + K, 2))
-                                    sDatiLastGpsLatitude = CLng(sDatiLastGpsLatitude) + (CLng(sBufLons) << 17)
+                                    sGpsByte = CLng("&H" & Mid(matrPosGPS(I), 9 + K, 2))
+                                    sDatiLastGpsLongitude = CLng(sDatiLastGpsLongitude) + (CLng(sGpsByte) << 17)
                                 ElseIf K = 2 Then
-                                    sBufLons = CLng("&H" & Mid(matrPosGPS(I), 9 + K, 2))
-                                    sDatiLastGpsLatitude = CLng(sDatiLastGpsLatitude) + (CLng(sBufLons) << 9)
+                                    sGpsByte = CLng("&H" & Mid(matrPosGPS(I), 9 + K, 2))
+                                    sDatiLastGpsLongitude = CLng(sDatiLastGpsLongitude) + (CLng(sGpsByte) << 9)
                                 ElseIf K = 4 Then
-                                    sBufLons = CLng("&H" & Mid(matrPosGPS(I), 9 + K, 2))
-                                    sDatiLastGpsLatitude = CLng(sDatiLastGpsLatitude) + (CLng(sBufLons) << 1)
+                                    sGpsByte = CLng("&H" & Mid(matrPosGPS(I), 9 + K, 2))
+                                    sDatiLastGpsLongitude = CLng(sDatiLastGpsLongitude) + (CLng(sGpsByte) << 1)
                                 ElseIf K = 6 Then
-                                    sBufLons = CLng("&H" & Mid(matrPosGPS(I), 9 + K, 2))
-                                    ' The top bit of byte 8 ends the latitude. Its low 7 bits are
+                                    sGpsByte = CLng("&H" & Mid(matrPosGPS(I), 9 + K, 2))
+                                    ' The top bit of byte 8 ends the longitude. Its low 7 bits are
                                     ' the year offset from 2000.
-                                    sDatiLastGpsLatitude = CLng(sDatiLastGpsLatitude) + (CLng(sBufLons) >> 7 And 1)
-                                    sDatiLastGpsLatitude = CDbl(sDatiLastGpsLatitude) / 1000000 - 180
-                                    sDatiLastGpsLavs = CLng(sBufLons) And 127
+                                    sDatiLastGpsLongitude = CLng(sDatiLastGpsLongitude) + (CLng(sGpsByte) >> 7 And 1)
+                                    sDatiLastGpsLongitude = CDbl(sDatiLastGpsLongitude) / 1000000 - 180
+                                    sGpsYear = CLng(sGpsByte) And 127
                                 End If
                             Next
 
                             'orario gps
                             For K = 0 To 4 Step 2
                                 If K = 0 Then
-                                    sBufLons = CLng("&H" & Mid(matrPosGPS(I), 17 + K, 2))
-                                    iPosDot1 = CLng(sBufLons) >> 4 And 15
-                                    iPosDot2 = (CLng(sBufLons) And 15) << 1
+                                    sGpsByte = CLng("&H" & Mid(matrPosGPS(I), 17 + K, 2))
+                                    iGpsMonth = CLng(sGpsByte) >> 4 And 15
+                                    iGpsDay = (CLng(sGpsByte) And 15) << 1
                                 ElseIf K = 2 Then
-                                    sBufLons = CLng("&H" & Mid(matrPosGPS(I), 17 + K, 2))
-                                    iPosDot2 = CLng(iPosDot2) + (CLng(sBufLons) >> 7)
-                                    iPosDot3 = CLng(sBufLons) >> 2 And 31
-                                    sBufDati2 = (CLng(sBufLons) And 3) << 4
+                                    sGpsByte = CLng("&H" & Mid(matrPosGPS(I), 17 + K, 2))
+                                    iGpsDay = CLng(iGpsDay) + (CLng(sGpsByte) >> 7)
+                                    iGpsHour = CLng(sGpsByte) >> 2 And 31
+                                    sGpsMinute = (CLng(sGpsByte) And 3) << 4
                                 ElseIf K = 4 Then
-                                    sBufLons = CLng("&H" & Mid(matrPosGPS(I), 17 + K, 2))
-                                    sBufDati2 = CLng(sBufDati2) + (CLng(sBufLons) >> 4 And 15)
+                                    sGpsByte = CLng("&H" & Mid(matrPosGPS(I), 17 + K, 2))
+                                    sGpsMinute = CLng(sGpsMinute) + (CLng(sGpsByte) >> 4 And 15)
                                 End If
                             Next
 
                             'DATE TIME GPS
-                            sDatiLastGpsLongitude = Replace(sDatiLastGpsLongitude, ",", ".")
                             sDatiLastGpsLatitude = Replace(sDatiLastGpsLatitude, ",", ".")
-                            If IsNumeric(sDatiLastGpsLavs) = False Or
-                            IsNumeric(iPosDot1) = False Or
-                            IsNumeric(iPosDot2) = False Or
-                            IsNumeric(iPosDot3) = False Or
-                            IsNumeric(sBufDati2) = False Then
+                            sDatiLastGpsLongitude = Replace(sDatiLastGpsLongitude, ",", ".")
+                            If IsNumeric(sGpsYear) = False Or
+                            IsNumeric(iGpsMonth) = False Or
+                            IsNumeric(iGpsDay) = False Or
+                            IsNumeric(iGpsHour) = False Or
+                            IsNumeric(sGpsMinute) = False Then
                                 DatiLastGps = ""
                             Else
-                                DatiLastGps = CStr(2000 + CLng(sDatiLastGpsLavs)) & "-" & Right("00" & iPosDot1, 2) _
-                                & "-" & Right("00" & iPosDot2, 2) & " " & Right("00" & iPosDot3, 2) _
-                                & ":" & Right("00" & sBufDati2, 2) & ":00"
+                                DatiLastGps = CStr(2000 + CLng(sGpsYear)) & "-" & Right("00" & iGpsMonth, 2) _
+                                & "-" & Right("00" & iGpsDay, 2) & " " & Right("00" & iGpsHour, 2) _
+                                & ":" & Right("00" & sGpsMinute, 2) & ":00"
                                 ' An impossible packed date, such as month 0, yields an empty time
                                 ' field, not an error.
                                 If Not IsDate(DatiLastGps) Then
@@ -435,9 +435,9 @@ Partial Public Class NaNoProtocol
                         End If
                     End If
 
-                    ' Each kept entry adds "longitude,latitude,time;", so the result ends with a
+                    ' Each kept entry adds "latitude,longitude,time;", so the result ends with a
                     ' semicolon.
-                    privGetLastGPSPositions = privGetLastGPSPositions & Trim(sDatiLastGpsLongitude) & "," & Trim(sDatiLastGpsLatitude) & "," & Trim(DatiLastGps) & ";"
+                    privGetLastGPSPositions = privGetLastGPSPositions & Trim(sDatiLastGpsLatitude) & "," & Trim(sDatiLastGpsLongitude) & "," & Trim(DatiLastGps) & ";"
                 Next
             Else
                 privGetLastGPSPositions = "ERROR"
