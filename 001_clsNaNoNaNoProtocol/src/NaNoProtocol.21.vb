@@ -125,7 +125,7 @@ Partial Public Class NaNoProtocol
         matrBackupHex(0) = ""
         If VB.Mid(strTmp, 1, 8) = "BKPDWNOK" Then
 
-            Dim dEWA As Date = Now
+            Dim dLastKeepAlive As Date = Now
             If UBound(matrStr) = 0 And matrStr(0) = "" Then GoTo Backup_Exit
             lIndex2 = 0
 
@@ -135,11 +135,11 @@ Partial Public Class NaNoProtocol
 
                 'timeout 15 seconds
                 If (lIndex Mod 10 = 0) Then
-                    If (DateDiff(DateInterval.Second, dEWA, Now) > 15) Then
+                    If (DateDiff(DateInterval.Second, dLastKeepAlive, Now) > 15) Then
                         Busy = False
                         privKeepConnection()
                         Busy = True
-                        dEWA = Now
+                        dLastKeepAlive = Now
                         System.Windows.Forms.Application.DoEvents()
                     End If
                 End If

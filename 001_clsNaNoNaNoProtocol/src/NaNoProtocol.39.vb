@@ -14,8 +14,8 @@ Partial Public Class NaNoProtocol
     ''' when every checked reply is positive.
     ''' </summary>
     Private Function privWriteWTConfig(ByVal strConfigSourceFileNameWithPath As String, Optional ByVal DeviceDestination As String = "", Optional ByVal DeviceSource As String = "") As Boolean
-        Dim klk As New CwtReaderWriter
-        If klk.IsXMLCwtFile(strConfigSourceFileNameWithPath) Then
+        Dim cwtrw As New CwtReaderWriter
+        If cwtrw.IsXMLCwtFile(strConfigSourceFileNameWithPath) Then
             fromFileToEprom(strConfigSourceFileNameWithPath, DeviceDestination, DeviceSource)
             privWriteWTConfig = True
             Exit Function
