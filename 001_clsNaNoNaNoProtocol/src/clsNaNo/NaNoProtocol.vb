@@ -261,8 +261,8 @@ Partial Public Class NaNoProtocol
             If BUFTipo = "ERROR" Then privGetLastGPSPositions = "ERROR" : Busy = False : Exit Function
 
             If CommType = "TCPIP" Then
-                ' Over TCPIP, the newest firmware format is assumed, so the branch at 322 always
-                ' takes the newer format.
+                ' Over TCPIP, the newest firmware format is assumed, so the CnstIntFwNewVersion test
+                ' below always takes the newer format.
                 strFW = CnstIntFwNewVersion
             Else
                 Busy = True
