@@ -34,7 +34,6 @@ Partial Public Class NaNoProtocol
         Dim t As Integer
         Dim i As Integer
         Dim Ora As String
-        Dim Minuto As String
         Dim iInOutAirborne As Long
         Dim iLowestBits As Long
         Dim iNonLowestBits As Long
@@ -46,13 +45,11 @@ Partial Public Class NaNoProtocol
         Dim boolFirstRow As Boolean
         Dim SubStr As String
         Dim ReadingDateTime As DateTime
-        Dim Sec As String
-        Dim Mon As String
-        Dim Day As String
-        Dim Hour As String
-        Dim TemperString As String
+        Dim Minuto As String
+        Dim Anno As String
         Dim Giorno As String
         Dim Mese As String
+        Dim Secondi As String
         Dim tmpStr As String
         Dim strInOut As String
 
@@ -178,12 +175,12 @@ Partial Public Class NaNoProtocol
 
                         ' These fields are cut at fixed positions 9, 6, 3, 12, 15 and 18 of the
                         ' formattadataora output, so any change to that format shifts every field.
-                        Day = Mid(STRdate, 9, 2)
-                        Hour = Mid(STRdate, 6, 2)
-                        Mon = Mid(STRdate, 3, 2)
-                        Minuto = Mid(STRdate, 12, 2)
-                        Sec = Mid(STRdate, 15, 2)
-                        TemperString = Mid(STRdate, 18, 2)
+                        Giorno = Mid(STRdate, 9, 2)
+                        Mese = Mid(STRdate, 6, 2)
+                        Anno = Mid(STRdate, 3, 2)
+                        Ora = Mid(STRdate, 12, 2)
+                        Minuto = Mid(STRdate, 15, 2)
+                        Secondi = Mid(STRdate, 18, 2)
 
 
                         Try
@@ -209,13 +206,13 @@ Partial Public Class NaNoProtocol
                         ' Low bits 1, 2 and 3 give I, O and A, and 0 gives C. Every record ends
                         ' with ";".
                         If (CType("&H" & Mid(matrStr(I), 19, 2), Integer) And &H3).ToString = "1" Then
-                            privGetReadings = privGetReadings + strTAG & "," & Day & "," & Hour & "," & Mon & "," & Minuto & "," & Sec & "," & TemperString & ",I," & Right("00" & iLowestBits.ToString, 2) & ";"
+                            privGetReadings = privGetReadings + strTAG & "," & Giorno & "," & Mese & "," & Anno & "," & Ora & "," & Minuto & "," & Secondi & ",I," & Right("00" & iLowestBits.ToString, 2) & ";"
                         ElseIf (CType("&H" & Mid(matrStr(I), 19, 2), Integer) And &H3).ToString = "2" Then
-                            privGetReadings = privGetReadings & strTAG & "," & Day & "," & Hour & "," & Mon & "," & Minuto & "," & Sec & "," & TemperString & ",O," & Right("00" & iLowestBits.ToString, 2) & ";"
+                            privGetReadings = privGetReadings & strTAG & "," & Giorno & "," & Mese & "," & Anno & "," & Ora & "," & Minuto & "," & Secondi & ",O," & Right("00" & iLowestBits.ToString, 2) & ";"
                         ElseIf (CType("&H" & Mid(matrStr(I), 19, 2), Integer) And &H3).ToString = "3" Then
-                            privGetReadings = privGetReadings & strTAG & "," & Day & "," & Hour & "," & Mon & "," & Minuto & "," & Sec & "," & TemperString & ",A," & Right("00" & iLowestBits.ToString, 2) & ";"
+                            privGetReadings = privGetReadings & strTAG & "," & Giorno & "," & Mese & "," & Anno & "," & Ora & "," & Minuto & "," & Secondi & ",A," & Right("00" & iLowestBits.ToString, 2) & ";"
                         Else
-                            privGetReadings = privGetReadings & strTAG & "," & Day & "," & Hour & "," & Mon & "," & Minuto & "," & Sec & "," & TemperString & ",C," & Right("00" & iLowestBits.ToString, 2) & ";"
+                            privGetReadings = privGetReadings & strTAG & "," & Giorno & "," & Mese & "," & Anno & "," & Ora & "," & Minuto & "," & Secondi & ",C," & Right("00" & iLowestBits.ToString, 2) & ";"
                         End If
                     Next
                 End If
