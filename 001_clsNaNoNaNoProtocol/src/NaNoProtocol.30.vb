@@ -119,7 +119,7 @@ Partial Public Class NaNoProtocol
                             ' The time threshold goes out as hex padded to four digits. For
                             ' example "90" becomes "005A".
                             If strTimeValue <> "3FFF" Then strTimeValue = Hex(strTimeValue)
-                            strReplyGPRSLetter = strReplyGPRSLetter & strTimeValue.ToString.PadLeft(4, "0"c)
+                            strReplyGPRSLetter = strReplyGPRSLetter & strTimeValue.PadLeft(4, "0"c)
                         End If
                     End If
                 End If
@@ -133,7 +133,7 @@ Partial Public Class NaNoProtocol
                     strReplyGPRSLetter = strReplyGPRSLetter & "FFFF"
                 Else
                     strReadingsNo = Hex(strReadingsNo)
-                    strReplyGPRSLetter = strReplyGPRSLetter & strReadingsNo.ToString.PadLeft(4, "0"c)
+                    strReplyGPRSLetter = strReplyGPRSLetter & strReadingsNo.PadLeft(4, "0"c)
                 End If
 
 INPUTEND:
@@ -299,7 +299,7 @@ INPUTEND:
                             End Try
 
                             If strTimeValue <> "3FFF" Then strTimeValue = Hex(strTimeValue)
-                            strWDMonthString = strTimeValue.ToString.PadLeft(4, "0"c)
+                            strWDMonthString = strTimeValue.PadLeft(4, "0"c)
                         End If
                     End If
                 End If
