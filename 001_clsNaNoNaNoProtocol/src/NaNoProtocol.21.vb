@@ -366,8 +366,8 @@ Close_Writer:
 
         On Error GoTo ErrorHandler
 
-        Dim strVBAprompt As Integer
-        Dim strVBAPt2 As Integer
+        Dim iColonPos As Integer
+        Dim iLineEnd As Integer
 
         If CallingFormName = "TCPIP" Then
 
@@ -390,15 +390,15 @@ Close_Writer:
                 Exit Function
             Else
                 Dim strRX0 As String
-                Dim strVBAp11 As Integer
-                Dim strVBAPt22 As Integer
+                Dim iTcpColonPos As Integer
+                Dim iTcpLineEnd As Integer
                 strRX0 = RxMessage
                 If InStr(strRX0, "C*SNG" + DeviceDestination + "L:", CompareMethod.Binary) > 0 Then
-                    strVBAp11 = InStr(strRX0, ":", CompareMethod.Binary)
-                    strVBAPt22 = InStr(strVBAp11 + 1, strRX0, vbNewLine, CompareMethod.Binary)
-                    If strVBAPt22 > 0 Then
+                    iTcpColonPos = InStr(strRX0, ":", CompareMethod.Binary)
+                    iTcpLineEnd = InStr(iTcpColonPos + 1, strRX0, vbNewLine, CompareMethod.Binary)
+                    If iTcpLineEnd > 0 Then
                         Dim rxL As String
-                        rxL = VB.Mid(strRX0, strVBAp11 + 1, 8)
+                        rxL = VB.Mid(strRX0, iTcpColonPos + 1, 8)
                         cmdL = "L," + rxL
                     Else
                         cmdL = ""
@@ -423,11 +423,11 @@ Close_Writer:
             Dim strRX0 As String
             strRX0 = RxMessage
             If VB.Mid(strRX0, 1, 2) = "L:" Then
-                strVBAprompt = InStr(strRX0, ":", CompareMethod.Binary)
-                strVBAPt2 = InStr(strVBAprompt + 1, strRX0, vbNewLine, CompareMethod.Binary)
-                If strVBAPt2 > 0 Then
+                iColonPos = InStr(strRX0, ":", CompareMethod.Binary)
+                iLineEnd = InStr(iColonPos + 1, strRX0, vbNewLine, CompareMethod.Binary)
+                If iLineEnd > 0 Then
                     Dim rxL As String
-                    rxL = VB.Mid(strRX0, strVBAprompt + 1, 8)
+                    rxL = VB.Mid(strRX0, iColonPos + 1, 8)
                     cmdL = "L," + rxL
                 Else
                     cmdL = ""
