@@ -44,7 +44,6 @@ Public Class Encryption
 
         Dim finded As Integer
 
-        Dim strOffst, strPrd As String
 
         Dim strTemp As String = ""
 
@@ -53,8 +52,6 @@ Public Class Encryption
 
         strDecripto = strToDecrypt
 
-        strOffst = Offst
-        strPrd = Prd
 
         strTemp = ""
 
@@ -123,9 +120,9 @@ Public Class Encryption
 
                     For z = matrParameter(2 * i) To matrParameter(2 * i + 1)
 
-                        If matr((CInt(strOffst) + (CInt(j) * CInt(strPrd)) + CInt(z) - matrParameter(2 * i)) Mod (matrParameter(2 * i + 1) - matrParameter(2 * i)) _
-                        ) = Asc(Mid(strToDecrypt, CInt(j) + 1, 1)) Then
-                            strTemp = strTemp & Chr(CInt(z))
+                        If matr((Offst + (j * Prd) + z - matrParameter(2 * i)) Mod (matrParameter(2 * i + 1) - matrParameter(2 * i)) _
+                        ) = Asc(Mid(strToDecrypt, j + 1, 1)) Then
+                            strTemp = strTemp & Chr(z)
                             finded = 1
 
                             GoTo next_j
@@ -156,7 +153,6 @@ next_j:
 
         Dim j As Integer
         Dim strCripto As String
-        Dim strOffst, strPrd As String
 
 
         Dim ch As Integer
@@ -168,14 +164,12 @@ next_j:
 
         strCripto = strToCrypt
 
-        strOffst = Offst
-        strPrd = Prd
 
         strTemp = ""
 
         For j = 1 To Len(strToCrypt)
 
-            ch = CInt(strOffst) + ((CInt(j) - 1) * CInt(strPrd)) + Asc(Mid(strToCrypt, j, 1))
+            ch = Offst + ((j - 1) * Prd) + Asc(Mid(strToCrypt, j, 1))
 
             If Asc(Mid(strToCrypt, j, 1)) = 36 Or Asc(Mid(strToCrypt, j, 1)) = 64 _
               Or Asc(Mid(strToCrypt, j, 1)) = 0 Or Asc(Mid(strToCrypt, j, 1)) = 13 Then
