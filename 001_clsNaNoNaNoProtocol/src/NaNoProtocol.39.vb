@@ -297,12 +297,7 @@ Partial Public Class NaNoProtocol
             End If
 
 ' Waits for any other send holding Busy. From here on, every exit path clears Busy again.
-Retry:
-            If Not TryTakeBusy() Then
-                System.Windows.Forms.Application.DoEvents()
-                System.Threading.Thread.Sleep(1)
-                GoTo Retry
-            End If
+            WaitAndTakeBusy()
             boolBusyTaken = True
 
             For int1 = 0 To lngMemLoc - 1

@@ -233,6 +233,14 @@ Partial Public Class NaNoProtocol
             Return True
         End SyncLock
     End Function
+
+    ''' <summary>Waits, letting window messages run, until Busy is free, then takes it.</summary>
+    Private Sub WaitAndTakeBusy()
+        Do Until TryTakeBusy()
+            System.Windows.Forms.Application.DoEvents()
+            System.Threading.Thread.Sleep(1)
+        Loop
+    End Sub
     Dim RxON As Boolean = False
     Dim TxON As Boolean = False
 

@@ -438,12 +438,7 @@ ErrorMessage:
             Loop
             sr.Close()
 
-WaitFreeSerial:
-            If Not TryTakeBusy() Then
-                System.Windows.Forms.Application.DoEvents()
-                System.Threading.Thread.Sleep(1)
-                GoTo WaitFreeSerial
-            End If
+            WaitAndTakeBusy()
             boolBusyTaken = True
 
 
