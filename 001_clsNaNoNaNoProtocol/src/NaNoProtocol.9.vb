@@ -179,8 +179,8 @@ Reinvia:
             If FromScheduling Then
                 If InStr(1, RxMessageOUT, CharUsedForComm & "<TAUM", vbBinaryCompare) > 0 Then
                     ' Keeps the text that starts at the echo's first character.
-                    ' For example, an echo at position 4 leaves a tail that begins at the old
-                    ' position 4. Later lines see only this tail.
+                    ' For example, an echo at position 4 drops the three characters before it.
+                    ' Later lines see only this tail.
                     RxMessageOUT = Mid(RxMessageOUT, InStr(1, RxMessageOUT, CharUsedForComm & "<TAUM", vbBinaryCompare))
                     Exit Do
                 Else
