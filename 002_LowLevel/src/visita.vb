@@ -24,6 +24,7 @@ Public Class PDU_Management
 
         Dim TP_OctetMsg As String
         Dim OctetMsg As Integer
+        Dim SeptetMsg As Integer
         Dim fieldValue As String
 
         fieldValue = getServiceCenter()
@@ -45,13 +46,15 @@ Public Class PDU_Management
         ' up. For example, 10 septets give 70 bits, which is 8 full octets plus 6 bits, so 9.
         OctetMsg = (CInt("&H" & pduMessage.Substring(0, 2)) * 7) \ 8
         If (CInt("&H" & pduMessage.Substring(0, 2)) * 7) Mod 8 > 0 Then OctetMsg = OctetMsg + 1
+        SeptetMsg = CInt("&H" & pduMessage.Substring(0, 2))
         ' The whole remaining user data is decoded before the header check, so any header is first
         ' decoded as text. Bit 0x40 of the first octet is character 2 of the 8-bit string; for
         ' example, "44" gives "01000100".
         pduMessage = pduMessage.Substring(2)
 
-        ' Decode Message
-        sms.Message = DecodeASCII(pduMessage.Substring(0))
+        ' Decode Message, cut to the declared septets: seven spare bits in the last octet would
+        ' otherwise give one more character.
+        sms.Message = Left(DecodeASCII(pduMessage.Substring(0)), SeptetMsg)
 
         'E' un messaggio multiplo?
         '&H42 -> 7'. bit
@@ -159,9 +162,8 @@ Public Class PDU_Management
         If ts = "" Then
             Return Nothing
         Else
-            ' Drops " +N GMT" and converts the rest using the current culture, which decides
-            ' whether the first field is read as day or month.
-            Return ts.Substring(0, ts.IndexOf("+") - 1)
+            ' Drops " +N GMT" and reads the rest as day/month/year under any culture.
+            Return Date.ParseExact(ts.Substring(0, ts.IndexOf("+") - 1), "dd/MM/yy HH:mm:ss", Globalization.CultureInfo.InvariantCulture)
         End If
     End Function
 
