@@ -20,6 +20,9 @@ Public Class LowLevelFilesTests
         Assert.Equal({"list", "k", "v"}, Array.ConvertAll(dt.Columns.Cast(Of DataColumn).ToArray(), Function(c) c.ColumnName))
         Assert.Equal({"L", "y", "2"}, dt.Rows(1).ItemArray)
         Assert.Equal(2, dt.Rows.Count)
+        Dim masterOnly As New DataTable()
+        xa.fill(masterOnly, "list")
+        Assert.Equal(0, masterOnly.Rows.Count)
     End Sub
 
     <Fact>

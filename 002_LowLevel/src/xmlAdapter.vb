@@ -42,6 +42,7 @@ Public Class xmlAdapter
             i = 0
             reader.ReadToFollowing(elementMaster)
             If Not dt.Columns.Contains(elementMaster) Then dt.Columns.Add(elementMaster)
+            If elementChild = "" Then Return
             reader.ReadToFollowing(elementChild)
             While reader.MoveToNextAttribute
                 If Not dt.Columns.Contains(reader.Name) Then dt.Columns.Add(reader.Name)
