@@ -358,7 +358,8 @@ Public Class Update_Manager
             r.FileName = fInfo.Name
             ' ExeToCheck, UsedInRTS and UsedInRTS_Analyzer are not set here. Until they are
             ' filled, their typed getters throw on DBNull.
-            r.FileVersion = FileVersionInfo.GetVersionInfo(s).FileVersion
+            ' A file with no version resource gets an empty version, as ToglieNull would give.
+            r.FileVersion = If(FileVersionInfo.GetVersionInfo(s).FileVersion, "")
             r.SubFolder = ""
 
             dt.AddFile(r)
