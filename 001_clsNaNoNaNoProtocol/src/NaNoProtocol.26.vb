@@ -306,12 +306,12 @@ closeblock:
                         strSrtLine = Split(strPhoneBook, ";")
                         For lngPosTarg = 0 To UBound(strSrtLine) - 1
                             strTok = Split(strSrtLine(lngPosTarg), ",")
-                            If strTok(0) = strNum And strTok(1) = strDesc Then
+                            If strTok(0) = strNum And String.Join(",", strTok, 1, UBound(strTok) - 2) = strDesc Then
                                 System.Windows.Forms.Application.DoEvents()
                                 If strTarg = "1" Then
-                                    strTasto1 = Trim(strTok(3))
+                                    strTasto1 = Trim(strTok(UBound(strTok) - 1))
                                 ElseIf strTarg = "2" Then
-                                    strTasto2 = Trim(strTok(3))
+                                    strTasto2 = Trim(strTok(UBound(strTok) - 1))
                                 End If
                                 tmpAns = cmdQNMW(VB.Right("000" & strTasto1, 3), VB.Right("000" & strTasto2, 3), CommType, DeviceDestination, DeviceSource)
                                 If Mid(tmpAns, 1, 6) = "QNMWOK" Then
@@ -356,16 +356,17 @@ closeblock:
                         strSrtLine = Split(strPhoneBook, ";")
                         For lngPosTarg = 0 To UBound(strSrtLine) - 1
                             strTok = Split(strSrtLine(lngPosTarg), ",")
-                            ' Records are matched on number and name. If several entries match,
+                            ' Records are matched on number and name; a name holding commas spans
+                            ' several fields, which are joined again. If several entries match,
                             ' each rewrites the key, and the last one wins.
-                            If strTok(0) = strNum And strTok(1) = strDesc Then
+                            If strTok(0) = strNum And String.Join(",", strTok, 1, UBound(strTok) - 2) = strDesc Then
                                 System.Windows.Forms.Application.DoEvents()
                                 If strTarg = "1" Then
-                                    ' In the record layout number,name,index,flag the third field
-                                    ' is the entry index.
-                                    strTasto1 = Trim(strTok(2))
+                                    ' In the record layout number,name,index,flag the field
+                                    ' before the flag is the entry index.
+                                    strTasto1 = Trim(strTok(UBound(strTok) - 1))
                                 ElseIf strTarg = "2" Then
-                                    strTasto2 = Trim(strTok(2))
+                                    strTasto2 = Trim(strTok(UBound(strTok) - 1))
                                 End If
                                 tmpAns = cmdQNMW(VB.Right("000" & strTasto1, 3), VB.Right("000" & strTasto2, 3), CommType, "", "")
                                 If Mid(tmpAns, 1, 6) = "QNMWOK" Then

@@ -36,8 +36,8 @@ Partial Public Class NaNoProtocol
             Tr_ric.Start("*!" & vbCrLf)
             ' This loop ends only when RxON goes back to False. Nothing in this method clears it,
             ' so the call blocks until the receiving side does. DoEvents keeps the form responsive
-            ' while it waits, which also lets a second command start and overwrite the shared
-            ' TxMessage and RxMessage fields before this reply is read.
+            ' while it waits; the caller holds Busy, so a second command started meanwhile returns
+            ' at its own Busy check and leaves the shared fields alone.
             Do While RxON = True
                 Application.DoEvents()
                 ' Polling every 200 ms means the end of reception is noticed up to 200 ms after
