@@ -44,9 +44,9 @@ Public Class PDU_Management
         If pduMessage.Length < 2 Then Return EnumPDUDecod.IncompleteMessage
         ' The length octet counts septets, and the user data takes septets × 7 / 8 octets rounded
         ' up. For example, 10 septets give 70 bits, which is 8 full octets plus 6 bits, so 9.
-        OctetMsg = (CInt("&H" & pduMessage.Substring(0, 2)) * 7) \ 8
-        If (CInt("&H" & pduMessage.Substring(0, 2)) * 7) Mod 8 > 0 Then OctetMsg = OctetMsg + 1
         SeptetMsg = CInt("&H" & pduMessage.Substring(0, 2))
+        OctetMsg = (SeptetMsg * 7) \ 8
+        If (SeptetMsg * 7) Mod 8 > 0 Then OctetMsg = OctetMsg + 1
         ' The whole remaining user data is decoded before the header check, so any header is first
         ' decoded as text. Bit 0x40 of the first octet is character 2 of the 8-bit string; for
         ' example, "44" gives "01000100".
